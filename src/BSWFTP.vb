@@ -6,6 +6,35 @@ Imports System.Net
 Module BSWFTP
 
     ''' <summary>
+    ''' Test 6: runs runftp for each FTP entry in a BackgroundWorker and reports TMO, 1 when the
+    ''' transfer failed, and TIM, the seconds it took.
+    ''' </summary>
+    Sub FtpTest()
+        For i As Integer = 1 To 100
+            If INI.GetString("FTP", "FTP" & i.ToString, "") = "" And getItemString("FTP", i, "URL", "") = "" Then Continue For
+            Dim done As Boolean = False
+            Dim cancelled As Boolean = False
+            Dim worker As New BackgroundWorker
+            AddHandler worker.DoWork, AddressOf runftp
+            AddHandler worker.RunWorkerCompleted, Sub(s As Object, e As RunWorkerCompletedEventArgs)
+                                                      cancelled = e.Cancelled
+                                                      done = True
+                                                  End Sub
+            Dim w As Stopwatch = Stopwatch.StartNew()
+            worker.RunWorkerAsync(i)
+            Do While Not done
+                Application.DoEvents()
+                Threading.Thread.Sleep(10)
+            Loop
+            BSWFillData.fillHeader("FTP", i)
+            BSWFillData.fillRow("TMO", If(cancelled, 1, 0))
+            BSWFillData.fillRow("TIM", w.Elapsed.TotalSeconds)
+        Next
+        BSWPostData.PostData()
+        TestRunning = False
+    End Sub
+
+    ''' <summary>
     ''' BackgroundWorker handler; e.Argument is the FTP entry index. Downloaded bytes are counted
     ''' and discarded, and failures set e.Cancel.
     ''' </summary>

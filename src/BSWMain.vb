@@ -179,7 +179,7 @@ Module BSWMain
                     BSWError.WriteLog("ProcessSerial", "Video TRY 1")
                     BSWVars.INI.counterAdd("TEST_STREAMING")
                     BSWVars.VideoType = "VIDEO"
-                    BSWVideo.InitVideo()
+                    BSWYouTube.InitVideo()
                 Case "E"
                     BSWError.WriteLog("ProcessSerial", "VTR Speedtest NAC")
                     BSWVars.INI.counterAdd("TEST_VTRNACE")

@@ -9,12 +9,13 @@ Module BSWReverseTraceroute
         BeginsForms()
         BSWError.WriteLog("TracerRoute", "Inicio")
         BSWVars.Test.ActionIndex = 0
-        ' Called before the loop so the first test runs at index 1 with its settings already
-        ' loaded.
-        getPivoteTest()
+        CountProbe = 0
         ' RTR_COUNT must hold an integer; an empty or non-numeric value throws here, outside the
         ' Try.
         TotalProbe = Convert.ToInt32(BSWVars.INI.GetString("RTR", "RTR_COUNT", ""))
+        ' Called before the loop so the first test runs at the first entry with its settings
+        ' already loaded.
+        getPivoteTest()
         Host = BSWVars.INI.GetString("MAIN", "SERVER", "")
         ' getPivoteTest raises ActionIndex at least once per call, so this loop ends once the
         ' index reaches 100.
@@ -32,6 +33,7 @@ Module BSWReverseTraceroute
                 ArrayData = getData.Split(";"c)
 
                 PostTR(ArrayData)
+                CountProbe += 1
                 BSW.ActionStatus.Text = "POSTING"
                 BSWPostData.PostData()
             Catch ex As Exception
@@ -94,7 +96,7 @@ Module BSWReverseTraceroute
                 PageTR = BSWFillData.getItemString("RTR", BSWVars.Test.ActionIndex, "PAGE", "")
             End If
 
-        Loop Until CountProbe >= TotalProbe Or BSWVars.Test.ActionIndex > 100
+        Loop Until (URL <> "" And CountProbe < TotalProbe) Or BSWVars.Test.ActionIndex > 100
     End Sub
 
     Private Function getData() As String

@@ -566,8 +566,6 @@ Module BSWcurl
 
             End If
 
-            Contador += 1
-
             PostData()
 
             BSW.PingTestLabel.Visible = False

@@ -146,7 +146,7 @@ Public Class CaptureScreen
         BSW.PictureBox2.Image = BMP2.Clone
         ' DoEvents lets both picture boxes paint before the wait.
         Application.DoEvents()
-        WaitFor(1)
+        BSWScript.Sleep(1)
     End Sub
     Public Function CompareAB(ByVal DiscardFrom As Integer, ByVal DiscardTo As Integer) As Boolean
         Dim Changed As Boolean = True

@@ -1,4 +1,4 @@
-Module TALDENODns
+Module BSWDns
 
     ''' <summary>
     ''' Runs dig on the host part of ppage and returns its query time in ms. Returns -1 when no time
@@ -6,7 +6,7 @@ Module TALDENODns
     ''' </summary>
     Function CalculateDNS(ByVal ppage As String, Optional ByVal save As Boolean = True) As Double
         Try
-            TALDENOError.WriteLog("CalculateDNS", ppage)
+            BSWError.WriteLog("CalculateDNS", ppage)
             Dim paramCount(30) As Integer
             If ppage.Substring(0, 5).ToUpper <> "HTTP:" And ppage.Substring(0, 4).ToUpper <> "FTP:" Then ppage = "http://" & ppage
             Dim u As New Uri(ppage)
@@ -54,7 +54,7 @@ Module TALDENODns
                     End If
                 End If
                 WriteLog("Dig: " & u.Host, tms.ToString)
-                TALDENO.AVGD.Text = tms.ToString & "~↓"
+                BSW.AVGD.Text = tms.ToString & "~↓"
             Catch ex As Exception
                 WriteError("dig", ex.Message)
             End Try
@@ -70,7 +70,7 @@ Module TALDENODns
             Return 0
         End Try
         ' Reached only when the outer catch did not return 0.
-        TALDENO.Show()
+        BSW.Show()
     End Function
 
 End Module

@@ -1,4 +1,4 @@
-Module TALDENOError
+Module BSWError
     ''' <summary>
     ''' Appends every error to one file; a failure to write is shown only when DevEnv is set.
     ''' </summary>

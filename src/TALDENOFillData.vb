@@ -1,4 +1,4 @@
-Module TALDENOFillData
+Module BSWFillData
 
     Dim _ID As String
     Dim _index As String

@@ -1,4 +1,4 @@
-Module TALDENOPing
+Module BSWPing
     ''' <summary>
     ''' Returns the body of the web lookup as it is, or Nothing on any failure, so a failed lookup
     ''' never equals a local address.
@@ -100,7 +100,7 @@ Module TALDENOPing
         End Try
         Proc = Nothing
         System.Windows.Forms.Cursor.Current = Cursors.Default
-        TALDENO.Show()
+        BSW.Show()
     End Function
     ''' <summary>
     ''' Cuts at the first "." and then, working on the original text, at the first ",". For "10,"
@@ -126,45 +126,45 @@ Module TALDENOPing
     End Function
     Public Sub DoPing()
         ' Cleared after the Try, so it is reset even when the run fails.
-        TALDENOVars.TestRunning = True
+        BSWVars.TestRunning = True
         Try
 
-            TALDENOError.WriteLog("Ping", "Start")
+            BSWError.WriteLog("Ping", "Start")
             Dim INITIMEOUT As Integer
             INITIMEOUT = 0           'ms
 
-            INITIMEOUT = TALDENOVars.INI.GetInteger("PNG", "TIMEOUT", 120)
+            INITIMEOUT = BSWVars.INI.GetInteger("PNG", "TIMEOUT", 120)
 
             Dim Total, r As Integer
-            TALDENO.WebBrowser1.Visible = False
+            BSW.WebBrowser1.Visible = False
 
-            TALDENO.PingTestLabel.Text = ""
-            TALDENO.PingTestLabel.Visible = True
-            TALDENO.VIDEOPAUSE.Visible = False
-            TALDENO.AVGD.Visible = False
-            TALDENO.MAXDownBar.Visible = False
-            TALDENO.MAXUpBar.Visible = False
+            BSW.PingTestLabel.Text = ""
+            BSW.PingTestLabel.Visible = True
+            BSW.VIDEOPAUSE.Visible = False
+            BSW.AVGD.Visible = False
+            BSW.MAXDownBar.Visible = False
+            BSW.MAXUpBar.Visible = False
 
-            TALDENO.httpstatus.Text = "min:? max:? avg:? j:?"
+            BSW.httpstatus.Text = "min:? max:? avg:? j:?"
 
-            TALDENO.pbar.ProgressBar.Refresh()
+            BSW.pbar.ProgressBar.Refresh()
             Total = 0
             ' Targets come from two sources. An index set in both is counted twice here but pinged
             ' only once.
             For r = 1 To 100
-                If TALDENOVars.INI.GetString("PNG", "PNG" & r.ToString, "") <> "" Then
+                If BSWVars.INI.GetString("PNG", "PNG" & r.ToString, "") <> "" Then
                     Total += 1
                 End If
             Next
             For r = 1 To 100
-                If TALDENOFillData.getItemString("PNG", r, "URL", "") <> "" Then
+                If BSWFillData.getItemString("PNG", r, "URL", "") <> "" Then
                     Total += 1
                 End If
             Next
 
             ' The bar starts full and drops by one for each target actually pinged.
-            TALDENO.pbar.Maximum = Total + 1
-            TALDENO.pbar.Value = Total + 1
+            BSW.pbar.Maximum = Total + 1
+            BSW.pbar.Value = Total + 1
             Dim REGISTERNAT As String
             Dim PINGTO As String
             Dim CNT, i As Integer
@@ -172,9 +172,9 @@ Module TALDENOPing
             For i = 1 To 100
 
                 ' The INI entry PNG<i> wins over the configured item URL.
-                PINGTO = TALDENOVars.INI.GetString("PNG", "PNG" & i.ToString, "")
+                PINGTO = BSWVars.INI.GetString("PNG", "PNG" & i.ToString, "")
                 If PINGTO = "" Then
-                    PINGTO = TALDENOFillData.getItemString("PNG", i, "URL", "")
+                    PINGTO = BSWFillData.getItemString("PNG", i, "URL", "")
                 End If
 
                 If PINGTO = "" Then
@@ -183,13 +183,13 @@ Module TALDENOPing
                 End If
 
                 ' This INI key is the bare index, unlike the PNG<i> target key.
-                REGISTERNAT = TALDENOVars.INI.GetString("PNG", i.ToString, "")
+                REGISTERNAT = BSWVars.INI.GetString("PNG", i.ToString, "")
                 If REGISTERNAT = "" Then
-                    REGISTERNAT = TALDENOFillData.getItemString("PNG", i, "REGISTERNAT", "")
+                    REGISTERNAT = BSWFillData.getItemString("PNG", i, "REGISTERNAT", "")
                 End If
-                TALDENOError.WriteLog("REGISTERNAT", REGISTERNAT)
+                BSWError.WriteLog("REGISTERNAT", REGISTERNAT)
 
-                CNT = TALDENOFillData.getItemInteger("PNG", i, "COUNT", 10)
+                CNT = BSWFillData.getItemInteger("PNG", i, "COUNT", 10)
 
                 'DG support
                 If PINGTO.ToUpper = "DG" Then
@@ -209,7 +209,7 @@ Module TALDENOPing
                     End If
                 End If
 
-                TALDENOError.WriteLog("PING TO", PINGTO)
+                BSWError.WriteLog("PING TO", PINGTO)
 
                 ' Reset for each target so the previous target's values are never reported for
                 ' this one.
@@ -225,15 +225,15 @@ Module TALDENOPing
                 ' carries 0.
                 Total = 0
 
-                TALDENO.ActionStatus.Text = PINGTO
-                TALDENO.PingTestLabel.Text = PINGTO & " [" & CNT.ToString & "] test"
+                BSW.ActionStatus.Text = PINGTO
+                BSW.PingTestLabel.Text = PINGTO & " [" & CNT.ToString & "] test"
 
-                TALDENO.pbar.ProgressBar.Refresh()
+                BSW.pbar.ProgressBar.Refresh()
                 Application.DoEvents()
 
                 '==============================================================
-                TALDENOVars.Test.InitBandwidth()
-                TALDENOVars.Test.DNS = CInt(TALDENODns.CalculateDNS(PINGTO, False))
+                BSWVars.Test.InitBandwidth()
+                BSWVars.Test.DNS = CInt(BSWDns.CalculateDNS(PINGTO, False))
                 '==============================================================
 
                 Dim ret() As String
@@ -279,77 +279,77 @@ Module TALDENOPing
                     '========
 
                     If kk Then
-                        TALDENOError.WriteLog("Ping", PINGTO & ": min:" & MIN.ToString & ";max:" & MAX.ToString & ";avg:" & AVG.ToString & ";jit:" & JIT.ToString & ";rec:" & REC.ToString & ";snd:" & SND.ToString)
-                        TALDENO.httpstatus.Text = "min:" & MIN & " max:" & MAX & " avg:" & AVG & " j:" & JIT
+                        BSWError.WriteLog("Ping", PINGTO & ": min:" & MIN.ToString & ";max:" & MAX.ToString & ";avg:" & AVG.ToString & ";jit:" & JIT.ToString & ";rec:" & REC.ToString & ";snd:" & SND.ToString)
+                        BSW.httpstatus.Text = "min:" & MIN & " max:" & MAX & " avg:" & AVG & " j:" & JIT
                         Application.DoEvents()
                         ' The INI maps each metric and target to a server key. The -1 default
                         ' yields "-1=..." lines, which PostData drops.
-                        TALDENOVars.RET &= TALDENOVars.INI.GetString("PNG", "PNG_AVG_" & PINGTO, -1) & "=" & AVG & vbCrLf
-                        TALDENOVars.RET &= TALDENOVars.INI.GetString("PNG", "PNG_JIT_" & PINGTO, -1) & "=" & JIT & vbCrLf
-                        TALDENOVars.RET &= TALDENOVars.INI.GetString("PNG", "PNG_MIN_" & PINGTO, -1) & "=" & MIN & vbCrLf
-                        TALDENOVars.RET &= TALDENOVars.INI.GetString("PNG", "PNG_MAX_" & PINGTO, -1) & "=" & MAX & vbCrLf
-                        TALDENOVars.RET &= TALDENOVars.INI.GetString("PNG", "PNG_SND_" & PINGTO, -1) & "=" & SND & vbCrLf
-                        TALDENOVars.RET &= TALDENOVars.INI.GetString("PNG", "PNG_REC_" & PINGTO, -1) & "=" & REC & vbCrLf
-                        TALDENOVars.RET &= TALDENOVars.INI.GetString("PNG", "PNG_OUT_" & PINGTO, -1) & "=" & Total.ToString & vbCrLf
-                        TALDENOVars.RET &= TALDENOVars.INI.GetString("PNG", "PNG_LOS_" & PINGTO, -1) & "=" & LOS & vbCrLf
-                        TALDENOFillData.fillHeader("PNG", i)
-                        TALDENOFillData.fillRow("AVG", AVG)
-                        TALDENOFillData.fillRow("JIT", JIT)
-                        TALDENOFillData.fillRow("MIN", MIN)
-                        TALDENOFillData.fillRow("MAX", MAX)
-                        TALDENOFillData.fillRow("SND", SND)
-                        TALDENOFillData.fillRow("REC", REC)
-                        TALDENOFillData.fillRow("TMO", 0)
-                        TALDENOFillData.fillRow("LOS", LOS)
+                        BSWVars.RET &= BSWVars.INI.GetString("PNG", "PNG_AVG_" & PINGTO, -1) & "=" & AVG & vbCrLf
+                        BSWVars.RET &= BSWVars.INI.GetString("PNG", "PNG_JIT_" & PINGTO, -1) & "=" & JIT & vbCrLf
+                        BSWVars.RET &= BSWVars.INI.GetString("PNG", "PNG_MIN_" & PINGTO, -1) & "=" & MIN & vbCrLf
+                        BSWVars.RET &= BSWVars.INI.GetString("PNG", "PNG_MAX_" & PINGTO, -1) & "=" & MAX & vbCrLf
+                        BSWVars.RET &= BSWVars.INI.GetString("PNG", "PNG_SND_" & PINGTO, -1) & "=" & SND & vbCrLf
+                        BSWVars.RET &= BSWVars.INI.GetString("PNG", "PNG_REC_" & PINGTO, -1) & "=" & REC & vbCrLf
+                        BSWVars.RET &= BSWVars.INI.GetString("PNG", "PNG_OUT_" & PINGTO, -1) & "=" & Total.ToString & vbCrLf
+                        BSWVars.RET &= BSWVars.INI.GetString("PNG", "PNG_LOS_" & PINGTO, -1) & "=" & LOS & vbCrLf
+                        BSWFillData.fillHeader("PNG", i)
+                        BSWFillData.fillRow("AVG", AVG)
+                        BSWFillData.fillRow("JIT", JIT)
+                        BSWFillData.fillRow("MIN", MIN)
+                        BSWFillData.fillRow("MAX", MAX)
+                        BSWFillData.fillRow("SND", SND)
+                        BSWFillData.fillRow("REC", REC)
+                        BSWFillData.fillRow("TMO", 0)
+                        BSWFillData.fillRow("LOS", LOS)
                         ' This calls myIP again, which repeats the address checks and the external
                         ' lookup.
                         If myIP.ToUpper = "NAT" Then
-                            TALDENOFillData.fillRow("NAT", 1)
+                            BSWFillData.fillRow("NAT", 1)
                         Else
-                            TALDENOFillData.fillRow("NAT", 0)
+                            BSWFillData.fillRow("NAT", 0)
                         End If
                         ' Only non-negative DNS results are recorded.
-                        If TALDENOVars.Test.DNS >= 0 Then
-                            TALDENOFillData.fillRow("DNS", TALDENOVars.Test.DNS)
+                        If BSWVars.Test.DNS >= 0 Then
+                            BSWFillData.fillRow("DNS", BSWVars.Test.DNS)
                         End If
                     Else
-                        TALDENO.httpstatus.Text = "Ping Timeout"
+                        BSW.httpstatus.Text = "Ping Timeout"
                         Application.DoEvents()
                         ' A timeout sends only the PNG_OUT line plus TMO 1.
-                        TALDENOVars.RET &= TALDENOVars.INI.GetString("PNG", "PNG_OUT_" & PINGTO, -1) & "=" & Total.ToString & vbCrLf
-                        TALDENOFillData.fillHeader("PNG", i)
+                        BSWVars.RET &= BSWVars.INI.GetString("PNG", "PNG_OUT_" & PINGTO, -1) & "=" & Total.ToString & vbCrLf
+                        BSWFillData.fillHeader("PNG", i)
 
-                        If TALDENOVars.Test.DNS >= 0 Then
-                            TALDENOFillData.fillRow("DNS", TALDENOVars.Test.DNS)
+                        If BSWVars.Test.DNS >= 0 Then
+                            BSWFillData.fillRow("DNS", BSWVars.Test.DNS)
                         End If
-                        TALDENOFillData.fillRow("TMO", 1)
+                        BSWFillData.fillRow("TMO", 1)
 
                     End If
 
                 End If
 
-                TALDENO.pbar.Value -= 1
+                BSW.pbar.Value -= 1
 NEXTPING:
             Next
 
             ' One post per run, carrying every line gathered in RET.
-            TALDENOPostData.PostData()
-            TALDENO.PingTestLabel.Visible = False
-            TALDENO.VIDEOPAUSE.Visible = True
-            TALDENO.AVGD.Visible = False
-            TALDENO.MAXDownBar.Visible = True
-            TALDENO.MAXUpBar.Visible = True
-            TALDENO.httpstatus.Text = ""
+            BSWPostData.PostData()
+            BSW.PingTestLabel.Visible = False
+            BSW.VIDEOPAUSE.Visible = True
+            BSW.AVGD.Visible = False
+            BSW.MAXDownBar.Visible = True
+            BSW.MAXUpBar.Visible = True
+            BSW.httpstatus.Text = ""
 
 
-            TALDENOError.WriteLog("Ping", "END")
+            BSWError.WriteLog("Ping", "END")
         Catch ex As Exception
             ' An exception skips the remaining targets and the post. Lines already added to RET
             ' stay for the next PostData.
-            TALDENOError.WriteError("Ping", ex.Message)
+            BSWError.WriteError("Ping", ex.Message)
         End Try
-        TALDENO.WebBrowser1.Visible = False
-        TALDENOVars.TestRunning = False
+        BSW.WebBrowser1.Visible = False
+        BSWVars.TestRunning = False
 
     End Sub
 End Module

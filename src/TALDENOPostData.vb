@@ -1,15 +1,15 @@
 Imports System.Net
 Imports System.IO
 
-Module TALDENOPostData
+Module BSWPostData
     Public Function PostData() As Boolean
 
         Dim SEC As String
         ' A non-empty QOE server setting replaces ServerSEC for this post and all later ones.
-        SEC = TALDENOVars.INI.GetStringFrom("QOE", "QOE", "SERVER", "")
+        SEC = BSWVars.INI.GetStringFrom("QOE", "QOE", "SERVER", "")
         If SEC <> "" Then
 
-            TALDENOVars.ServerSEC = SEC
+            BSWVars.ServerSEC = SEC
 
         End If
 
@@ -19,18 +19,18 @@ Module TALDENOPostData
         Dim Lineas As Array
         Dim ok As Boolean = True
         ' Nothing gathered means nothing to send, and this counts as success.
-        If TALDENOVars.RET = "" Then
+        If BSWVars.RET = "" Then
             Return ok
 
         End If
 
-        TALDENO.ActionStatus.Text = "POSTING"
+        BSW.ActionStatus.Text = "POSTING"
         Dim myHttpWebResponse As HttpWebResponse = Nothing
         Dim dataStream As Stream = Nothing
 
         ' Create a new request to the above mentioned URL.
 
-        Dim myHttpWebRequest1 As HttpWebRequest = CType(System.Net.WebRequest.Create(New Uri(TALDENOVars.ServerSEC + "/api/setData/" + TALDENOVars.BMONITORID + "/post")), HttpWebRequest)
+        Dim myHttpWebRequest1 As HttpWebRequest = CType(System.Net.WebRequest.Create(New Uri(BSWVars.ServerSEC + "/api/setData/" + BSWVars.BMONITORID + "/post")), HttpWebRequest)
 
 
         ' Set Method Type
@@ -42,7 +42,7 @@ Module TALDENOPostData
         Dim nonulllinea As String = ""
         ' Split with vbCrLf splits only on the carriage return, so kept lines keep their line feed
         ' and the appended vbCr restores CR/LF pairs. Commas become dots so decimals use a dot.
-        Lineas = TALDENOVars.RET.Split(vbCrLf)
+        Lineas = BSWVars.RET.Split(vbCrLf)
         For Each Linea In Lineas
             ' Drops lines whose server key fell back to the -1 default.
             If Linea.IndexOf("-1=") = -1 Then 'AVOID -1's
@@ -52,16 +52,16 @@ Module TALDENOPostData
         Next
 
         ' Set only while U is 0, so later posts reuse these seconds since 1970 UTC.
-        If TALDENOVars.U = 0 Then
-            TALDENOVars.U = (DateAndTime.Now.ToUniversalTime - New DateTime(1970, 1, 1)).TotalSeconds
-            TALDENOVars.UTC = (DateTime.UtcNow.ToUniversalTime - New DateTime(1970, 1, 1)).TotalSeconds
+        If BSWVars.U = 0 Then
+            BSWVars.U = (DateAndTime.Now.ToUniversalTime - New DateTime(1970, 1, 1)).TotalSeconds
+            BSWVars.UTC = (DateTime.UtcNow.ToUniversalTime - New DateTime(1970, 1, 1)).TotalSeconds
         End If
 
         ' Create the post data for the request.
 
         Dim postBody As String
         '08/09/2015
-        ' TALDENOVars.UTC +offset saved next to u as UTC
+        ' BSWVars.UTC +offset saved next to u as UTC
         Dim tz As TimeZone = TimeZone.CurrentTimeZone
         Dim dt As DateTime = DateTime.Now
         Dim td As TimeSpan = tz.GetUtcOffset(dt)
@@ -74,21 +74,21 @@ Module TALDENOPostData
         'offset = gmtoffset
         'GUID = APPGUID
 
-        postBody = "u=" & Math.Round(TALDENOVars.U, 0).ToString _
-                & "&UTC=" & (Math.Round(TALDENOVars.UTC, 0) + gmtoffset).ToString _
+        postBody = "u=" & Math.Round(BSWVars.U, 0).ToString _
+                & "&UTC=" & (Math.Round(BSWVars.UTC, 0) + gmtoffset).ToString _
                 & "&offset=" & gmtoffset.ToString _
-                & "&GUID=" & TALDENOVars.APPGUID _
+                & "&GUID=" & BSWVars.APPGUID _
                 & "&HOST=" & System.Net.Dns.GetHostName _
-                & "&SERIALNUMBER=" & TALDENOVars.SERIE _
+                & "&SERIALNUMBER=" & BSWVars.SERIE _
                 & "&data=" & nonulllinea.Replace("=", " ")
 
-        TALDENOError.WriteLog("CLOCK PostData()=====>", (Math.Round(TALDENOVars.UTC, 0) + gmtoffset).ToString)
+        BSWError.WriteLog("CLOCK PostData()=====>", (Math.Round(BSWVars.UTC, 0) + gmtoffset).ToString)
 
         ' Each "key=value" line is sent as "key value". If only whitespace remains, RET is cleared
         ' and nothing is sent or saved.
         If nonulllinea.Replace("=", " ").Trim = "" Then
             'EMPTY DATA, NOTHING TO POST
-            TALDENOVars.RET = ""
+            BSWVars.RET = ""
             Return ok
 
         End If
@@ -108,7 +108,7 @@ Module TALDENOPostData
 
 
         Catch ex As Exception
-            TALDENOError.WriteLog("POST ERROR", ex.Message)
+            BSWError.WriteLog("POST ERROR", ex.Message)
         Finally
 
             If (dataStream IsNot Nothing) Then
@@ -150,20 +150,20 @@ Module TALDENOPostData
             Dim responseFromServer As String = reader.ReadToEnd()
 
             ' Write the post to the log
-            TALDENOError.WriteLog("POST", responseFromServer)
-            TALDENOVars.INI.counterAdd("POST_OK")
-            TALDENOVars.RET = ""
+            BSWError.WriteLog("POST", responseFromServer)
+            BSWVars.INI.counterAdd("POST_OK")
+            BSWVars.RET = ""
 
         Catch ex As Exception
-            TALDENOError.WriteLog("POST ERROR", ex.Message)
-            TALDENOVars.INI.counterAdd("POST_ERROR")
+            BSWError.WriteLog("POST ERROR", ex.Message)
+            BSWVars.INI.counterAdd("POST_ERROR")
 
             ' Failed bodies go to the POST folder for RetryPost. RET is cleared either way, so the
             ' data is resent only from that file. This folder is not created here, so a failed
             ' write leaves the function once the Finally has run.
             Dim postsec As String = "c:\pridenor\POST\" + DateAndTime.Now.ToShortDateString.Replace("-", "").Replace("/", "") + "-" + DateAndTime.Now.ToShortTimeString.Replace(":", "") + ".dat"
             System.IO.File.WriteAllText(postsec, postBody)
-            TALDENOVars.RET = ""
+            BSWVars.RET = ""
             ok = False
 
         Finally
@@ -173,7 +173,7 @@ Module TALDENOPostData
             End If
 
         End Try
-        TALDENO.ActionStatus.Text = "POSTING DONE"
+        BSW.ActionStatus.Text = "POSTING DONE"
         ' False only when the response could not be obtained or read.
         Return ok
 
@@ -185,7 +185,7 @@ Module TALDENOPostData
     ''' </summary>
     Public Sub RetryPost()
         'Post Pending Data
-        TALDENOError.WriteLog("INFO", "Post Pending Data")
+        BSWError.WriteLog("INFO", "Post Pending Data")
         Dim myHttpWebResponse As HttpWebResponse = Nothing
         Dim dataStream As Stream = Nothing
         Try
@@ -211,8 +211,8 @@ Module TALDENOPostData
                         dataStream = Nothing
 
                         ' Create a new request to the above mentioned URL.
-                        Dim myHttpWebRequest1 As HttpWebRequest = CType(System.Net.WebRequest.Create(New Uri(TALDENOVars.ServerSEC + "/api/setData/" + TALDENOVars.BMONITORID + "/post")), HttpWebRequest)
-                        TALDENOError.WriteLog("POST TO", TALDENOVars.ServerSEC + "/api/setData/" + TALDENOVars.BMONITORID + "/post")
+                        Dim myHttpWebRequest1 As HttpWebRequest = CType(System.Net.WebRequest.Create(New Uri(BSWVars.ServerSEC + "/api/setData/" + BSWVars.BMONITORID + "/post")), HttpWebRequest)
+                        BSWError.WriteLog("POST TO", BSWVars.ServerSEC + "/api/setData/" + BSWVars.BMONITORID + "/post")
 
                         ' Set Method Type
                         myHttpWebRequest1.Method = "POST"
@@ -226,7 +226,7 @@ Module TALDENOPostData
                             dataStream = myHttpWebRequest1.GetRequestStream()
                             dataStream.Write(byteArray, 0, byteArray.Length)
                         Catch ex As Exception
-                            TALDENOError.WriteLog("POST RETRY ERROR", ex.Message)
+                            BSWError.WriteLog("POST RETRY ERROR", ex.Message)
                         Finally
                             If (dataStream IsNot Nothing) Then
                                 dataStream.Close()
@@ -234,14 +234,14 @@ Module TALDENOPostData
 
                         End Try
 
-                        TALDENOError.WriteLog("POST", "Retry Done")
+                        BSWError.WriteLog("POST", "Retry Done")
 
 
                         ' Get the response.
 
                         Try
                             myHttpWebResponse = myHttpWebRequest1.GetResponse()
-                            TALDENOError.WriteLog("POST RETRY", "Get Response")
+                            BSWError.WriteLog("POST RETRY", "Get Response")
 
                             Dim reader As New StreamReader(myHttpWebResponse.GetResponseStream())
 
@@ -250,16 +250,16 @@ Module TALDENOPostData
                             Dim responseFromServer As String = reader.ReadToEnd()
 
                             ' Write the post to the log
-                            TALDENOError.WriteLog("POST RETRY", responseFromServer)
+                            BSWError.WriteLog("POST RETRY", responseFromServer)
                             ' A file is deleted only after the server's answer is read, so on
                             ' failure it stays for the next retry.
                             IO.File.Delete(Ar.FullName)
-                            TALDENOVars.INI.counterAdd("POST_RETRY_OK")
+                            BSWVars.INI.counterAdd("POST_RETRY_OK")
 
 
                         Catch ex As Exception
-                            TALDENOError.WriteLog("POST", ex.Message)
-                            TALDENOVars.INI.counterAdd("POST_RETRY_ERROR")
+                            BSWError.WriteLog("POST", ex.Message)
+                            BSWVars.INI.counterAdd("POST_RETRY_ERROR")
                         Finally
 
                             If (myHttpWebResponse IsNot Nothing) Then
@@ -287,7 +287,7 @@ Module TALDENOPostData
         Catch ex As Exception
 
         End Try
-        TALDENOError.WriteLog("INFO", "Post Pending Data Completed")
+        BSWError.WriteLog("INFO", "Post Pending Data Completed")
 
     End Sub
 
