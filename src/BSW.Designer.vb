@@ -103,112 +103,112 @@ Partial Class BSW
         Me.SSYNC.AutoSize = True
         Me.SSYNC.Location = New System.Drawing.Point(570, 362)
         Me.SSYNC.Name = "SSYNC"
-        Me.SSYNC.Text = "SSYNC"
+        Me.SSYNC.Text = ""
         '
         'ActionStatus
         '
         Me.ActionStatus.AutoSize = True
         Me.ActionStatus.Location = New System.Drawing.Point(570, 378)
         Me.ActionStatus.Name = "ActionStatus"
-        Me.ActionStatus.Text = "ActionStatus"
+        Me.ActionStatus.Text = ""
         '
         'TestCode
         '
         Me.TestCode.AutoSize = True
         Me.TestCode.Location = New System.Drawing.Point(570, 394)
         Me.TestCode.Name = "TestCode"
-        Me.TestCode.Text = "TestCode"
+        Me.TestCode.Text = ""
         '
         'httpstatus
         '
         Me.httpstatus.AutoSize = True
         Me.httpstatus.Location = New System.Drawing.Point(570, 410)
         Me.httpstatus.Name = "httpstatus"
-        Me.httpstatus.Text = "httpstatus"
+        Me.httpstatus.Text = ""
         '
         'DNST
         '
         Me.DNST.AutoSize = True
         Me.DNST.Location = New System.Drawing.Point(570, 426)
         Me.DNST.Name = "DNST"
-        Me.DNST.Text = "DNST"
+        Me.DNST.Text = ""
         '
         'SpeedNow
         '
         Me.SpeedNow.AutoSize = True
         Me.SpeedNow.Location = New System.Drawing.Point(570, 442)
         Me.SpeedNow.Name = "SpeedNow"
-        Me.SpeedNow.Text = "SpeedNow"
+        Me.SpeedNow.Text = ""
         '
         'VIDEOPAUSE
         '
         Me.VIDEOPAUSE.AutoSize = True
         Me.VIDEOPAUSE.Location = New System.Drawing.Point(570, 458)
         Me.VIDEOPAUSE.Name = "VIDEOPAUSE"
-        Me.VIDEOPAUSE.Text = "VIDEOPAUSE"
+        Me.VIDEOPAUSE.Text = ""
         '
         'PingTestLabel
         '
         Me.PingTestLabel.AutoSize = True
         Me.PingTestLabel.Location = New System.Drawing.Point(570, 474)
         Me.PingTestLabel.Name = "PingTestLabel"
-        Me.PingTestLabel.Text = "PingTestLabel"
+        Me.PingTestLabel.Text = ""
         '
         'AVGD
         '
         Me.AVGD.AutoSize = True
         Me.AVGD.Location = New System.Drawing.Point(570, 490)
         Me.AVGD.Name = "AVGD"
-        Me.AVGD.Text = "AVGD"
+        Me.AVGD.Text = ""
         '
         'MAXDownBar
         '
         Me.MAXDownBar.AutoSize = True
         Me.MAXDownBar.Location = New System.Drawing.Point(570, 506)
         Me.MAXDownBar.Name = "MAXDownBar"
-        Me.MAXDownBar.Text = "MAXDownBar"
+        Me.MAXDownBar.Text = ""
         '
         'MAXUpBar
         '
         Me.MAXUpBar.AutoSize = True
         Me.MAXUpBar.Location = New System.Drawing.Point(570, 522)
         Me.MAXUpBar.Name = "MAXUpBar"
-        Me.MAXUpBar.Text = "MAXUpBar"
+        Me.MAXUpBar.Text = ""
         '
         'DSLEEP
         '
         Me.DSLEEP.AutoSize = True
         Me.DSLEEP.Location = New System.Drawing.Point(570, 538)
         Me.DSLEEP.Name = "DSLEEP"
-        Me.DSLEEP.Text = "DSLEEP"
+        Me.DSLEEP.Text = ""
         '
         'StatusTCP
         '
         Me.StatusTCP.AutoSize = True
         Me.StatusTCP.Location = New System.Drawing.Point(570, 554)
         Me.StatusTCP.Name = "StatusTCP"
-        Me.StatusTCP.Text = "StatusTCP"
+        Me.StatusTCP.Text = ""
         '
         'VideoData
         '
         Me.VideoData.AutoSize = True
         Me.VideoData.Location = New System.Drawing.Point(685, 362)
         Me.VideoData.Name = "VideoData"
-        Me.VideoData.Text = "VideoData"
+        Me.VideoData.Text = ""
         '
         'TheIP
         '
         Me.TheIP.AutoSize = True
         Me.TheIP.Location = New System.Drawing.Point(685, 378)
         Me.TheIP.Name = "TheIP"
-        Me.TheIP.Text = "TheIP"
+        Me.TheIP.Text = ""
         '
         'VideoNameTxt
         '
         Me.VideoNameTxt.AutoSize = True
         Me.VideoNameTxt.Location = New System.Drawing.Point(685, 394)
         Me.VideoNameTxt.Name = "VideoNameTxt"
-        Me.VideoNameTxt.Text = "VideoNameTxt"
+        Me.VideoNameTxt.Text = ""
         '
         'P1
         '

@@ -12,8 +12,11 @@ Public Class BSWCINI
     End Function
 
     Private Function ReadLines(ByVal path As String) As List(Of String)
-        If Not IO.File.Exists(path) Then Return New List(Of String)
-        Return New List(Of String)(IO.File.ReadAllText(path).Replace(vbCr, "").Split(vbLf))
+        Try
+            Return New List(Of String)(IO.File.ReadAllText(path).Replace(vbCr, "").Split(vbLf))
+        Catch ex As IO.IOException
+            Return New List(Of String)
+        End Try
     End Function
 
     ' Returns the section name when line is a section header, else Nothing.
