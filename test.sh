@@ -6,8 +6,12 @@ build tests || exit 1
 RUN=$ROOT/run/test
 rm -rf "$RUN"
 prepare_run "$RUN"
-start_standins "$RUN" || { stop_standins; exit 1; }
-export PRIDENOR_RUN=$RUN QOE_DATA=$RUN/qoe PATH=$RUN:$PATH
+# With QOE_DATA set, the stand-ins already running (and their data folder) are used.
+if [ -z "${QOE_DATA:-}" ]; then
+  start_standins "$RUN" || { stop_standins; exit 1; }
+  export QOE_DATA=$RUN/qoe
+fi
+export PRIDENOR_RUN=$RUN PATH=$RUN:$PATH
 cd "$RUN"
 mono ~/.nuget/packages/xunit.runner.console/2.9.3/tools/net48/xunit.console.exe \
   "$ROOT/tests/bin/Debug/net48/Pridenor.Tests.dll" -parallel none -noshadow "$@" 2>&1 | tee "$RUN/xunit.log"

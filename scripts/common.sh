@@ -24,7 +24,7 @@ prepare_run() {
            'c:\pridenor\bin\sendkey.exe'; do ln -sf /usr/bin/true "$run/$n"; done
   mkdir -p "$run/qoe" "$run/ftp"
   cp "$ROOT/stubs/QoEServer/default.ini" "$run/qoe/default.ini"
-  head -c 200000 /dev/urandom > "$run/ftp/file.bin"
+  head -c 1000000 /dev/urandom > "$run/ftp/qoe.bin"
 }
 
 wait_port() {
