@@ -20,8 +20,11 @@ prepare_run() {
   for t in dig fping sendkey; do cp "$tools" "$run/c:/pridenor/bin/$t.exe"; done
   cp "$tools" "$run/CMD.exe" && chmod +x "$run/CMD.exe"
   # Process.Start looks the literal Windows name up on PATH before running the mapped file.
-  for n in 'c:\pridenor\bin\curl.exe' 'c:\pridenor\bin\dig.exe' 'c:\pridenor\\bin\fping.exe' \
-           'c:\pridenor\bin\sendkey.exe'; do ln -sf /usr/bin/true "$run/$n"; done
+  # Mono then runs a managed .exe from that literal name: it must be the stand-in itself.
+  ln -sf /usr/bin/curl "$run/c:\pridenor\bin\curl.exe"
+  for n in 'c:\pridenor\bin\dig.exe' 'c:\pridenor\\bin\fping.exe' 'c:\pridenor\bin\sendkey.exe'; do
+    cp "$tools" "$run/$n" && chmod +x "$run/$n"
+  done
   mkdir -p "$run/qoe" "$run/ftp"
   cp "$ROOT/stubs/QoEServer/default.ini" "$run/qoe/default.ini"
   head -c 1000000 /dev/urandom > "$run/ftp/qoe.bin"

@@ -21,7 +21,9 @@ Module Program
     ' symbolic links (a link dig.exe to Tools.exe has the Location Tools.exe).
     Private Function RoleName() As String
         For Each place As String In {Environment.GetCommandLineArgs()(0), Reflection.Assembly.GetEntryAssembly().Location}
+            ' A Windows path such as c:\pridenor\bin\dig.exe is one file name here.
             Dim name As String = IO.Path.GetFileNameWithoutExtension(If(place, "")).ToLowerInvariant()
+            name = name.Substring(name.LastIndexOf("\") + 1)
             If {"dig", "fping", "cmd", "sendkey"}.Contains(name) Then Return name
         Next
         Return ""
