@@ -25,9 +25,13 @@ Module Sniffer
                 Dim addr As System.Net.NetworkInformation.UnicastIPAddressInformation
                 For Each addr In adapter.GetIPProperties().UnicastAddresses
                     Dim address As String = ""
-                    If addr.Address.AddressFamily = System.Net.Sockets.AddressFamily.InterNetwork AndAlso addr.PrefixOrigin = System.Net.NetworkInformation.PrefixOrigin.Dhcp Then
-                        ipfound = addr.Address.ToString()
-                    End If
+                    ' Mono does not implement PrefixOrigin: there no address counts as DHCP's.
+                    Try
+                        If addr.Address.AddressFamily = System.Net.Sockets.AddressFamily.InterNetwork AndAlso addr.PrefixOrigin = System.Net.NetworkInformation.PrefixOrigin.Dhcp Then
+                            ipfound = addr.Address.ToString()
+                        End If
+                    Catch ex As NotImplementedException
+                    End Try
                 Next
             End If
         Next
