@@ -14,7 +14,7 @@ fi
 export PRIDENOR_RUN=$RUN PATH=$RUN:$PATH
 cd "$RUN"
 mono ~/.nuget/packages/xunit.runner.console/2.9.3/tools/net48/xunit.console.exe \
-  "$ROOT/tests/bin/Debug/net48/Pridenor.Tests.dll" -parallel none -noshadow "$@" 2>&1 | tee "$RUN/xunit.log"
+  "$ROOT/tests/bin/Debug/net48/Pridenor.Tests.dll" -parallel none -noshadow -noappdomain "$@" 2>&1 | tee "$RUN/xunit.log"
 stop_standins
 line=$(grep -E 'Total: [0-9]+, Errors: [0-9]+, Failed: [0-9]+' "$RUN/xunit.log" | tail -n 1)
 [ -n "$line" ] || { echo "0 passed, 1 failed"; exit 1; }

@@ -17,13 +17,13 @@ prepare_run() {
   for d in bin Cargar Guardar WG wg Terminada "Descargas en Progreso" "Descargas Completadas" \
            Log LogPridenor SNMP POST POSTLOG; do mkdir -p "$run/c:/pridenor/$d"; done
   ln -sf /usr/bin/curl "$run/c:/pridenor/bin/curl.exe"
-  for t in dig fping sendkey; do cp "$tools" "$run/c:/pridenor/bin/$t.exe"; done
-  cp "$tools" "$run/CMD.exe" && chmod +x "$run/CMD.exe"
+  for t in dig fping sendkey; do rm -f "$run/c:/pridenor/bin/$t.exe"; cp "$tools" "$run/c:/pridenor/bin/$t.exe"; done
+  rm -f "$run/CMD.exe" && cp "$tools" "$run/CMD.exe" && chmod +x "$run/CMD.exe"
   # Process.Start looks the literal Windows name up on PATH before running the mapped file.
   # Mono then runs a managed .exe from that literal name: it must be the stand-in itself.
   ln -sf /usr/bin/curl "$run/c:\pridenor\bin\curl.exe"
   for n in 'c:\pridenor\bin\dig.exe' 'c:\pridenor\\bin\fping.exe' 'c:\pridenor\bin\sendkey.exe'; do
-    cp "$tools" "$run/$n" && chmod +x "$run/$n"
+    rm -f "$run/$n" && cp "$tools" "$run/$n" && chmod +x "$run/$n"
   done
   mkdir -p "$run/qoe" "$run/ftp"
   cp "$ROOT/stubs/QoEServer/default.ini" "$run/qoe/default.ini"

@@ -273,27 +273,32 @@ Module BSWMain
                     ' These processes are killed before the process ends.
                     For Each p As Process In Process.GetProcesses
                         Application.DoEvents()
-                        If p.ProcessName.ToLower = "dw20" Or p.ProcessName.ToLower = "dw20.exe" Then
-                            Try
-                                p.Kill()
-                            Catch ex As Exception
+                        ' A process that exits meanwhile has no name to read: it is passed over.
+                        Try
+                            If p.ProcessName.ToLower = "dw20" Or p.ProcessName.ToLower = "dw20.exe" Then
+                                Try
+                                    p.Kill()
+                                Catch ex As Exception
 
-                            End Try
-                        End If
-                        If p.ProcessName.ToLower = "werfault" Or p.ProcessName.ToLower = "werfault.exe" Then
-                            Try
-                                p.Kill()
-                            Catch ex As Exception
+                                End Try
+                            End If
+                            If p.ProcessName.ToLower = "werfault" Or p.ProcessName.ToLower = "werfault.exe" Then
+                                Try
+                                    p.Kill()
+                                Catch ex As Exception
 
-                            End Try
-                        End If
-                        If p.ProcessName.ToLower = "cmd" Or p.ProcessName.ToLower = "cmd.exe" Then
-                            Try
-                                p.Kill()
-                            Catch ex As Exception
+                                End Try
+                            End If
+                            If p.ProcessName.ToLower = "cmd" Or p.ProcessName.ToLower = "cmd.exe" Then
+                                Try
+                                    p.Kill()
+                                Catch ex As Exception
 
-                            End Try
-                        End If
+                                End Try
+                            End If
+                        Catch ex As Exception
+
+                        End Try
                         Application.DoEvents()
                     Next
 
