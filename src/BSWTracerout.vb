@@ -447,7 +447,8 @@ Public Class BSWTracerout
     ''' </summary>
     Private Sub TxtLog_TextChanged(ByVal sender As Object, ByVal e As System.EventArgs) Handles TxtLog.TextChanged
 
-        If Not TraceRunning Then
+        ' After a timeout the dialog has its result already: a late append publishes nothing.
+        If Not TraceRunning AndAlso DialogResult = Windows.Forms.DialogResult.None Then
             Try
                 ' RECOLECTAR Y PUBLICAR DATOS
                 TMO = "1"
@@ -476,6 +477,10 @@ Public Class BSWTracerout
         Me.NHOP = NHOPaux
         Me.TOUT = TOUTaux
         prueba = pruebaAux
+    End Sub
+
+    ' The trace starts once the dialog has its window, which the trace thread's Invoke needs.
+    Private Sub BSWTracerout_Load(ByVal sender As Object, ByVal e As EventArgs) Handles Me.Load
         doTracerout()
     End Sub
 
@@ -514,6 +519,7 @@ Public Class BSWTracerout
     ''' </summary>
     Private Sub Timer1_Tick(ByVal sender As Object, ByVal e As EventArgs) Handles Timer1.Tick
 
+        Timer1.Stop()
         Try
 
             TraceRunning = False

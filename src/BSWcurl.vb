@@ -355,6 +355,7 @@ Module BSWcurl
                     Do
                         AVGSpeed = 0
                         AVGTime = 0
+                        AVGSize = 0
 
                         GetParameterTDF()
 
@@ -470,7 +471,7 @@ Module BSWcurl
         Dim p As Process = New Process
         ' The format starts with ';', so sp(0) is empty and the fields are read from the end. That
         ' picks the last eight fields if the output holds more than one block.
-        Dim CMD As String = " -m " & TimeDownload.ToString & " -w"";%{speed_download};%{time_total};%{size_download};%{time_namelookup};%{time_connect};%{time_pretransfer};%{time_starttransfer};%{url_effective}"" -s 10 -o NUL """ + URLThread.ToString.Replace("""", "%22") + """"
+        Dim CMD As String = " -m " & TimeDownload.ToString & " -w"";%{speed_download};%{time_total};%{size_download};%{time_namelookup};%{time_connect};%{time_pretransfer};%{time_starttransfer};%{url_effective}"" -s -o NUL """ + URLThread.ToString.Replace("""", "%22") + """"
 
         Try
             p.StartInfo.FileName = "c:\pridenor\bin\curl.exe"
