@@ -253,12 +253,13 @@ Module BSWHTTPTest
                     Dim clsProcess As Process
                     For Each clsProcess In Process.GetProcesses()
                         Application.DoEvents()
-                        If clsProcess.ProcessName = "iexplore" Then
-                            Try
+                        ' A process that exits meanwhile has no name to read: it is passed over.
+                        Try
+                            If clsProcess.ProcessName = "iexplore" Then
                                 clsProcess.Kill()
-                            Catch ex As Exception
-                            End Try
-                        End If
+                            End If
+                        Catch ex As Exception
+                        End Try
                     Next
                     clsProcess = Nothing
                     PostData()

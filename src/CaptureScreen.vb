@@ -95,7 +95,7 @@ Public Class CaptureScreen
                 For h As Integer = 0 To BMP2.Height - 1 - discard
                     Dim px As Color = BMP1.GetPixel(w, h)
                     Dim px2 As Color = BMP2.GetPixel(w, h)
-                    Dim dif As Double = px.R - px2.R
+                    Dim dif As Double = CInt(px.R) - px2.R
                     ' Only the red channel is compared, and differences of 70 or less are ignored.
                     If px.R <> px2.R And Math.Abs(dif) > 70 Then
                         Changed = False
@@ -122,7 +122,7 @@ Public Class CaptureScreen
                     Dim px As Color = BMP1.GetPixel(w, h)
                     Dim px2 As Color = BMP2.GetPixel(w, h)
 
-                    Dim dif As Double = px.R - px2.R
+                    Dim dif As Double = CInt(px.R) - px2.R
                     If px.R <> px2.R And Math.Abs(dif) > 70 Then
                         Changed = False
                         Exit For
@@ -184,7 +184,7 @@ Public Class CaptureScreen
                     Dim px As Color = BMP1.GetPixel(w, h)
                     Dim px2 As Color = BMP2.GetPixel(w, h)
                     ' A pixel fails when any single channel differs by more than 120.
-                    If (Math.Abs(px.R - px2.R) > 120) Or (Math.Abs(px.G - px2.G) > 120) Or (Math.Abs(px.B - px2.B) > 120) Then
+                    If (Math.Abs(CInt(px.R) - px2.R) > 120) Or (Math.Abs(CInt(px.G) - px2.G) > 120) Or (Math.Abs(CInt(px.B) - px2.B) > 120) Then
                         Changed = False
                         Exit For
                     End If

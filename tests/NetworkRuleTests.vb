@@ -9,7 +9,7 @@ Public Class NetworkRuleTests
     <Fact>
     Public Sub PingReadsTargetsAndReportsALostOne()
         Probe.Run(Sub()
-                      Dim id = NetworkTests.Setup(NetworkTests.Lines("[PNG]", "TIMEOUT=5", "PNG1=127.0.0.1", "PNG_1_PARAM_URL=nohost.invalid", "PNG_1_PARAM_COUNT=2",
+                      Dim id = Probe.Configure(NetworkTests.Lines("[PNG]", "TIMEOUT=5", "PNG1=127.0.0.1", "PNG_1_PARAM_URL=nohost.invalid", "PNG_1_PARAM_COUNT=2",
                                                                       "PNG_AVG_127.0.0.1=PNG_AVG_IP", "PNG_SND_127.0.0.1=PNG_SND_IP", "PNG_2_PARAM_URL=nohost.invalid", "PNG_2_PARAM_COUNT=2",
                                                                       "PNG_OUT_nohost.invalid=PNG_OUT_LOST") & NetworkTests.Results("PNG", 1, "TMO REC") & NetworkTests.Results("PNG", 2, "TMO AVG DNS"))
                       BSWPing.DoPing()
@@ -38,7 +38,7 @@ Public Class NetworkRuleTests
                       For Each n In {1, 3, 4}
                           ini &= NetworkTests.Lines("TCT_" & n & "_PARAM_NHOP=3", If(n < 4, "TCT_" & n & "_PARAM_TOUT=10", "")) & NetworkTests.Results("TCT", n, "AVG HOPS LOOPS MAX TMO TOTAL ROUTE HOPX HOPOK FIN")
                       Next
-                      Dim id = NetworkTests.Setup(ini)
+                      Dim id = Probe.Configure(ini)
                       NetworkTests.RunTraceroutes(30)
                       ' The timed-out dialog's timer and trace thread run on for about 2 s more. Not asserted
                       ' (reported bugs): entry 1 posts AVG "NaN", and entry 4 posts again on the next tick.
@@ -59,7 +59,7 @@ Public Class NetworkRuleTests
     <Fact>
     Public Sub DownloadReportsAFailedFetchAndNamedEntries()
         Probe.Run(Sub()
-                      Dim id = NetworkTests.Setup(NetworkTests.Lines("[DWL]", "DWL_1_PARAM_URL=http://127.0.0.1:" & NetworkTests.ClosedPort() & "/files/1000", "DWL_1_PARAM_WAITTIME=5",
+                      Dim id = Probe.Configure(NetworkTests.Lines("[DWL]", "DWL_1_PARAM_URL=http://127.0.0.1:" & NetworkTests.ClosedPort() & "/files/1000", "DWL_1_PARAM_WAITTIME=5",
                                                                       "DWL3=LOOP", "DWL3_FILE=127.0.0.1:8880/files/1000", "DWL3_TIMEOUT=0", "DWL_SPE_LOOP=DWL_SPE_L", "DWL_SIZ_LOOP=DWL_SIZ_L", "DWL_TMO_LOOP=DWL_TMO_L") &
                                                   NetworkTests.Results("DWL", 1, "TMO AVG DNS") & NetworkTests.Results("DWL", 3, "TMO"))
                       BSWcurl.DownloadFile()
@@ -122,7 +122,7 @@ Public Class NetworkRuleTests
                               ini &= NetworkTests.Lines("RTR_" & n & "_PARAM_URL=http://127.0.0.1:" & CType(l.LocalEndpoint, Net.IPEndPoint).Port, "RTR_" & n & "_PARAM_PAGE=" & "abcd".Substring(n - 1, 1), "RTR_" & n & "_PARAM_MAXHOPS=1") &
                                   NetworkTests.Results("RTR", n, "NUMHOPS NUMNULLS NUMLOOPS TIMEEXECUTION")
                           Next
-                          Dim id = NetworkTests.Setup(ini)
+                          Dim id = Probe.Configure(ini)
                           ' Not asserted (reported bug): the short reply's first lines stay in RET and go
                           ' out with entry 3's post.
                           BSWReverseTraceroute.Start()

@@ -12,17 +12,6 @@ Public Class NetworkTests
         Return String.Concat(params.Split(" "c).Select(Function(p) id & "_" & n & "_RESULT_" & p & "=" & id & "_" & p & "_" & n & vbCrLf))
     End Function
 
-    ''' <summary>
-    ''' Writes the test's INI and returns its monitor id. The main window is shown first (its Load
-    ''' syncs the INI from the stand-in once) and its timers stopped, so no cycle runs meanwhile.
-    ''' </summary>
-    Friend Shared Function Setup(ini As String) As String
-        Probe.Configure(ini)
-        Probe.Window.Show()
-        Probe.Window.CycleSerial.Stop()
-        Probe.Window.Network.Stop()
-        Return Probe.Configure(ini)
-    End Function
 
     ''' <summary>A loopback port that nothing listens on.</summary>
     Friend Shared Function ClosedPort() As Integer
@@ -61,7 +50,7 @@ Public Class NetworkTests
     <Fact>
     Public Sub DownloadPostsCurlSpeedTimeSizeAndDns()
         Probe.Run(Sub()
-                      Dim id = Setup(Lines("[DWL]", "DWL_1_PARAM_URL=http://127.0.0.1:8880/files/200000", "DWL_1_PARAM_WAITTIME=10") & Results("DWL", 1, "TMO AVG TIM SIZ DNS"))
+                      Dim id = Probe.Configure(Lines("[DWL]", "DWL_1_PARAM_URL=http://127.0.0.1:8880/files/200000", "DWL_1_PARAM_WAITTIME=10") & Results("DWL", 1, "TMO AVG TIM SIZ DNS"))
                       BSWVars.TestRunning = True
                       BSWcurl.DownloadFile()
                       Dim p = Probe.Posts(id)
@@ -79,7 +68,7 @@ Public Class NetworkTests
     <Fact>
     Public Sub PingPostsMinMaxAverageJitterSentReceived()
         Probe.Run(Sub()
-                      Dim id = Setup(Lines("[PNG]", "TIMEOUT=5", "PNG_1_PARAM_URL=127.0.0.1", "PNG_1_PARAM_COUNT=3") & Results("PNG", 1, "AVG JIT MIN MAX SND REC TMO LOS"))
+                      Dim id = Probe.Configure(Lines("[PNG]", "TIMEOUT=5", "PNG_1_PARAM_URL=127.0.0.1", "PNG_1_PARAM_COUNT=3") & Results("PNG", 1, "AVG JIT MIN MAX SND REC TMO LOS"))
                       BSWPing.DoPing()
                       Dim p = Probe.Posts(id)
                       Assert.Single(p)
@@ -97,7 +86,7 @@ Public Class NetworkTests
     <Fact>
     Public Sub TracerouteFromSerialPostsHopsAvgFin()
         Probe.Run(Sub()
-                      Dim id = Setup(Lines("[TCT]", "TCT_COUNT=1", "TCT_1_PARAM_URL=127.0.0.1", "TCT_1_PARAM_NHOP=5", "TCT_1_PARAM_TOUT=10") & Results("TCT", 1, "AVG HOPS LOOPS MAX TMO TOTAL ROUTE HOPX HOPOK FIN"))
+                      Dim id = Probe.Configure(Lines("[TCT]", "TCT_COUNT=1", "TCT_1_PARAM_URL=127.0.0.1", "TCT_1_PARAM_NHOP=5", "TCT_1_PARAM_TOUT=10") & Results("TCT", 1, "AVG HOPS LOOPS MAX TMO TOTAL ROUTE HOPX HOPOK FIN"))
                       RunTraceroutes(20)
                       Dim p = Probe.Posts(id)
                       Assert.Single(p)
@@ -118,7 +107,7 @@ Public Class NetworkTests
                       For n = 1 To 2
                           ini &= Lines("RTR_" & n & "_PARAM_URL=http://127.0.0.1:8880/rtr", "RTR_" & n & "_PARAM_PAGE=p" & n, "RTR_" & n & "_PARAM_MAXHOPS=2") & Results("RTR", n, "NUMHOPS NUMNULLS TIMEEXECUTION")
                       Next
-                      Dim id = Setup(ini)
+                      Dim id = Probe.Configure(ini)
                       BSWVars.TestRunning = True
                       BSWReverseTraceroute.Start()
                       Dim p = Probe.Posts(id)
@@ -143,7 +132,7 @@ Public Class NetworkTests
                       For n = 1 To 2
                           ini &= Lines("TDF_" & n & "_PARAM_URL=http://127.0.0.1:8880/files/" & (n * 10240), "TDF_" & n & "_PARAM_NUMTHREAD=" & n, "TDF_" & n & "_PARAM_RETRY=1", "TDF_" & n & "_PARAM_TIMEOUT=2", "TDF_" & n & "_PARAM_TIMEDOWNLOAD=5") & Results("TDF", n, "AVGSPEED AVGTIME AVGSIZE NUMTHREAD")
                       Next
-                      Dim id = Setup(ini)
+                      Dim id = Probe.Configure(ini)
                       BSWVars.TestRunning = True
                       BSWcurl.ThreadDownloadFile()
                       Dim p = Probe.Posts(id)
@@ -162,7 +151,7 @@ Public Class NetworkTests
     <Fact>
     Public Sub FtpPostsTimeAndTimeoutOfEachEntry()
         Probe.Run(Sub()
-                      Dim id = Setup(Lines("[FTP]", "FTP1=127.0.0.1:2121", "PAR1=USR=pridenor;PWD=pridenor;FILE=qoe.bin;TIMEOUT=10",
+                      Dim id = Probe.Configure(Lines("[FTP]", "FTP1=127.0.0.1:2121", "PAR1=USR=pridenor;PWD=pridenor;FILE=qoe.bin;TIMEOUT=10",
                                            "FTP2=127.0.0.1:" & ClosedPort(), "PAR2=USR=pridenor;PWD=pridenor;FILE=qoe.bin;TIMEOUT=5") & Results("FTP", 1, "TMO TIM") & Results("FTP", 2, "TMO"))
                       BSWVars.TestRunning = True
                       BSWFTP.FtpTest()
@@ -184,7 +173,7 @@ Public Class NetworkTests
                           Dim n = e.Substring(0, 1)
                           ini &= Lines("MAIL_" & n & "_PARAM_SMTP" & e.Substring(1), "MAIL_" & n & "_PARAM_FROM=probe@pridenor.test", "MAIL_" & n & "_PARAM_TO=qoe@pridenor.test", "MAIL_" & n & "_PARAM_WAITTIME=5") & Results("MAIL", CInt(n), "TMO TIM")
                       Next
-                      Dim id = Setup(ini)
+                      Dim id = Probe.Configure(ini)
                       BSWVars.TestRunning = True
                       BSWMail.Start()
                       Dim p = Probe.Posts(id)
@@ -205,7 +194,7 @@ Public Class NetworkTests
     <Fact>
     Public Sub SnifferCountsLoopbackTrafficAndRestartResets()
         Probe.Run(Sub()
-                      Setup("")
+                      Probe.Configure("")
                       Sniffer.StartSniffer()
                       Dim l As New Net.Sockets.TcpListener(Net.IPAddress.Loopback, 0)
                       Dim cs As New List(Of Net.Sockets.TcpClient)

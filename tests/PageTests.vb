@@ -6,15 +6,6 @@ Public Class PageTests
 
     ' BSW's first Show runs its Load (Initalize: server sync, CycleSerial and Network started):
     ' done here once, then those timers are stopped so only the test drives ProcessSerial.
-    Private Shared Sub Ready()
-        If Not Probe.Window.Visible Then
-            Probe.Configure("")
-            Probe.Window.Show()
-        End If
-        Probe.Window.CycleSerial.Stop()
-        Probe.Window.Network.Stop()
-    End Sub
-
     Private Shared Function Ini(ByVal ParamArray lines() As String) As String
         Return String.Join(vbCrLf, lines) & vbCrLf
     End Function
@@ -32,7 +23,6 @@ Public Class PageTests
     ''' after the seconds is ended by a throw from inside its hold, and the test fails.
     ''' </summary>
     Private Shared Function RunCode(ByVal code As String, ByVal config As String, ByVal seconds As Double, Optional ByVal started As Action = Nothing) As String
-        Ready()
         Dim id As String = Probe.Configure(config)
         BSWVTRSpeedtest.VTRNAC = 0
         BSWVTRSpeedtest.VTRINT = 0
@@ -336,7 +326,7 @@ Public Class PageTests
     <Fact>
     Public Sub ScriptLayoutCommands()
         Probe.Run(Sub()
-                      Ready()
+                      Probe.Configure("")
                       Dim b As WebBrowser = Probe.Window.WebBrowser1
                       Assert.True(BSWScript.RunScript("webshow 0 10 20 300 200;moveweb   0 5 7;bogus 3"))
                       Assert.Equal({15, 27, 295, 193}, {b.Left, b.Top, b.Width, b.Height})
@@ -378,7 +368,7 @@ Public Class PageTests
     <Fact>
     Public Sub ScriptTypingCommands()
         Probe.Run(Sub()
-                      Ready()
+                      Probe.Configure("")
                       Assert.Equal("a b", BSWScript.JoinString({"text", "0", "'a", "b'", "c'"}, 2))
                       Assert.Equal("y", BSWScript.JoinString({"text", "0", "x'y'z"}, 2))
                       Assert.Equal("", BSWScript.JoinString({"text", "0", "'open", "end"}, 2))
@@ -445,5 +435,12 @@ Public Class PageTests
         Assert.True(Pair(0, 2, 0, 121, 0).Compare3(1))
         Assert.True(Pair(3, 3, 0, 0, 121).Compare3(1))
         Assert.False(Pair(2, 2, 121, 0, 0).Compare3(1))
+
+        ' Differences over the thresholds with the darker pixel in BMP1.
+        Dim c As CaptureScreen = Pair(2, 2, 121, 121, 121)
+        Dim swapped As New CaptureScreen With {.BMP1 = c.BMP2, .BMP2 = c.BMP1}
+        Assert.False(swapped.Compare2(0))
+        Assert.False(swapped.CompareT(3))
+        Assert.False(swapped.Compare3(0))
     End Sub
 End Class

@@ -39,10 +39,15 @@ Public Module Probe
     End Sub
 
     ''' <summary>
-    ''' Writes c:\pridenor\pridenor.ini and QOE.ini and points the probe at the stand-in under a
-    ''' new monitor id, which is returned.
+    ''' Shows the window with its timers stopped, writes c:\pridenor\pridenor.ini and QOE.ini and
+    ''' points the probe at the stand-in under a new monitor id, which is returned.
     ''' </summary>
     Public Function Configure(ByVal ini As String) As String
+        ' The window's first Show runs its start-up (Initalize, which syncs and starts the
+        ' CycleSerial and Network timers): the tests drive the window themselves.
+        If Not Window.Visible Then Window.Show()
+        Window.CycleSerial.Stop()
+        Window.Network.Stop()
         Dim id As String = "T" & Guid.NewGuid.ToString("N").Substring(0, 10)
         File.WriteAllText("c:\pridenor\pridenor.ini", ini)
         File.WriteAllText("c:\pridenor\QOE.ini", "[QOE]" & vbCrLf & "SERVER=" & Server & vbCrLf & "GUID=TESTS" & vbCrLf)
