@@ -73,8 +73,8 @@ Module BSWFTP
 
             If url <> "" Then
 
-                ' A url shorter than four characters throws here and ends silently in the outer
-                ' catch.
+                ' A url shorter than four characters throws here; the outer catch reports the
+                ' entry as failed.
                 If (url.Substring(0, 4).ToUpper <> "FTP:") Then
                     url = "ftp://" & url
                 End If
@@ -86,8 +86,9 @@ Module BSWFTP
                     req.CachePolicy = rcp
                     req.Credentials = New NetworkCredential(user, pass)
                     req.Method = WebRequestMethods.Ftp.DownloadFile
-                    ' ReadWriteTimeout is in milliseconds.
-                    req.ReadWriteTimeout = 20
+                    ' ReadWriteTimeout is in milliseconds; the configured timeout is in seconds,
+                    ' and without one a read waits as long as it takes.
+                    req.ReadWriteTimeout = If(ttimeout > 0, ttimeout * 1000, Threading.Timeout.Infinite)
                     ' Runs once; a success leaves via Exit For.
                     For i As Integer = 1 To (1)
                         Try
@@ -106,7 +107,7 @@ Module BSWFTP
                                             c = s.Read(buf, 0, buf.Length)
                                             total += c
                                         Catch
-
+                                            e.Cancel = True
                                             Exit Do
                                         End Try
 
@@ -134,7 +135,7 @@ Module BSWFTP
             w.Stop()
             w = Nothing
         Catch ex As Exception
-
+            e.Cancel = True
         End Try
     End Sub
 

@@ -10,11 +10,6 @@ Module BSWcurl
     ''' to this context, so the shared sums are updated one call at a time.
     ''' </summary>
     Private T3syncContext As System.Threading.SynchronizationContext = System.Threading.SynchronizationContext.Current
-    ''' <summary>
-    ''' Holds the split curl output of the worker that is about to call ProcesamientoSincronizado.
-    ''' </summary>
-    Private sp() As String = Nothing
-
     Private NameArchive As String = ""
     Private URLThread As String = ""
     Private NumThread As Integer = 0
@@ -273,6 +268,7 @@ Module BSWcurl
                     Catch ex As Exception
 
                         WriteError("curl", ex.Message)
+                        StopSniffer()
 
                         Try
 
@@ -351,13 +347,18 @@ Module BSWcurl
                 If CMD <> "" Then
 
                     ' Runs once when the first attempt yields speed and time. After a zero result
-                    ' SigueTDF stays False, and attempts repeat until NroTDF exceeds Retry.
+                    ' SigueTDF is False, and attempts repeat until one yields both or NroTDF
+                    ' exceeds Retry. Each index starts with its own count of attempts.
+                    NroTDF = 1
                     Do
                         AVGSpeed = 0
                         AVGTime = 0
                         AVGSize = 0
+                        SigueTDF = True
 
                         GetParameterTDF()
+                        ' The workers fetch the URL found above, the INI key before the item list.
+                        URLThread = CMD
 
                         BSW.PingTestLabel.Visible = True
                         BSW.VIDEOPAUSE.Visible = False
@@ -367,7 +368,7 @@ Module BSWcurl
                         BSW.httpstatus.Text = URLThread.ToString
                         BSW.PingTestLabel.Text = "Test BandWidthStress, Number Thread: " & NumThread.ToString
 
-                        myWatch.Start()
+                        myWatch.Restart()
 
                         ' Declares NumThread + 1 slots; only 0 to NumThread - 1 are used.
                         Dim T(NumThread) As Threading.Thread
@@ -509,14 +510,21 @@ Module BSWcurl
                 RES = p.StandardOutput.ReadToEnd
             End If
 
-            sp = RES.Split(";")
             ' Send blocks this worker until the sums have been updated on the captured context.
-            T3syncContext.Send(New System.Threading.SendOrPostCallback(AddressOf ProcesamientoSincronizado), Nothing)
+            ' Each worker hands its own split output, so workers that end together do not mix.
+            T3syncContext.Send(New System.Threading.SendOrPostCallback(AddressOf ProcesamientoSincronizado), RES.Split(";"))
 
         Catch ex As Exception
 
             WriteError("curl", ex.Message)
 
+        Finally
+            ' A worker aborted on timeout ends its curl too.
+            Try
+                If Not p.HasExited Then p.Kill()
+            Catch ex As Exception
+            End Try
+            p.Dispose()
         End Try
 
     End Sub
@@ -583,11 +591,12 @@ Module BSWcurl
     End Sub
 
     ''' <summary>
-    ''' Adds the speed, time and size of one curl run. The text is not rewritten as it is in
-    ''' DownloadFile, so conversion uses the current culture. Output that is too short throws and
-    ''' logs sp(0).
+    ''' Adds the speed, time and size of one curl run, whose split output is state. The text is
+    ''' not rewritten as it is in DownloadFile, so conversion uses the current culture. Output that
+    ''' is too short throws and logs sp(0).
     ''' </summary>
-    Private Sub ProcesamientoSincronizado()
+    Private Sub ProcesamientoSincronizado(ByVal state As Object)
+        Dim sp() As String = state
 
         Try
             AVGSpeed += sp(sp.Length - 8)

@@ -61,7 +61,7 @@ Module Sniffer
             Try
                 s.Start(GetIP())
             Catch ex2 As Exception
-                BSWError.WriteError("Sniffer Start", ex.Message)
+                BSWError.WriteError("Sniffer Start", ex2.Message)
             End Try
         End Try
         ' Counters are cleared only here and in ResetCounters; ResetSniffer restarts capture but
@@ -87,6 +87,7 @@ Module Sniffer
             Try
                 s.Start(GetIP())
             Catch ex2 As Exception
+                BSWError.WriteError("Sniffer Reset", ex2.Message)
             End Try
         End Try
     End Sub

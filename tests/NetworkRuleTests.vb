@@ -79,7 +79,7 @@ Public Class NetworkRuleTests
     ''' Answers each GET on a free loopback port with the reply for its first path segment, and
     ''' records the paths asked.
     ''' </summary>
-    Private Shared Function Serve(replies As Dictionary(Of String, String), asked As List(Of String)) As Net.Sockets.TcpListener
+    Friend Shared Function Serve(replies As Dictionary(Of String, String), asked As List(Of String)) As Net.Sockets.TcpListener
         Dim l As New Net.Sockets.TcpListener(Net.IPAddress.Loopback, 0)
         l.Start()
         Dim t As New Threading.Thread(Sub()

@@ -122,45 +122,116 @@ Public Class NetworkTests
                   End Sub)
     End Sub
 
-    ''' <summary>Test Q: each of two entries (1 and 2 threads) posts its threads, mean size in KiB, speed and time.</summary>
+    ''' <summary>
+    ''' Test Q: each of two entries (1 and 2 threads) posts its threads, mean size in KiB, speed and
+    ''' time, and entry 1's INI key URL1 wins over its item URL; a third entry, whose downloads come
+    ''' back empty, is tried RETRY times after the others succeeded.
+    ''' </summary>
     <Fact>
     Public Sub BandwidthStressPostsAveragesOfEachEntry()
         Probe.Run(Sub()
-                      ' Files stay under 64 KB: curl's "-s 10" (a reported bug) sends the body to its
-                      ' unread output pipe. ThreadDownloadFile runs once a process (Contador stays).
-                      Dim ini = Lines("[TDF]", "COUNT=2")
-                      For n = 1 To 2
-                          ini &= Lines("TDF_" & n & "_PARAM_URL=http://127.0.0.1:8880/files/" & (n * 10240), "TDF_" & n & "_PARAM_NUMTHREAD=" & n, "TDF_" & n & "_PARAM_RETRY=1", "TDF_" & n & "_PARAM_TIMEOUT=2", "TDF_" & n & "_PARAM_TIMEDOWNLOAD=5") & Results("TDF", n, "AVGSPEED AVGTIME AVGSIZE NUMTHREAD")
-                      Next
-                      Dim id = Probe.Configure(ini)
-                      BSWVars.TestRunning = True
-                      BSWcurl.ThreadDownloadFile()
-                      Dim p = Probe.Posts(id)
-                      Assert.Equal(2, p.Count)
-                      For n = 1 To 2
-                          Assert.Equal(CStr(n), Probe.Posted(p(n - 1), "TDF_NUMTHREAD_" & n))
-                          Assert.Equal(CStr(n * 10), Probe.Posted(p(n - 1), "TDF_AVGSIZE_" & n))
-                          Assert.True(Num(p(n - 1), "TDF_AVGSPEED_" & n) > 0)
-                          Assert.True(Num(p(n - 1), "TDF_AVGTIME_" & n) > 0)
-                      Next
-                      Assert.False(BSWVars.TestRunning)
+                      ' ThreadDownloadFile runs once a process (Contador stays).
+                      Dim asked As New List(Of String)
+                      Dim empty = NetworkRuleTests.Serve(New Dictionary(Of String, String) From {{"empty", ""}}, asked)
+                      Try
+                          Dim ini = Lines("[TDF]", "COUNT=3", "URL1=http://127.0.0.1:8880/files/10240", "TDF_3_PARAM_URL=http://127.0.0.1:" & CType(empty.LocalEndpoint, Net.IPEndPoint).Port & "/empty",
+                                          "TDF_3_PARAM_NUMTHREAD=1", "TDF_3_PARAM_RETRY=3", "TDF_3_PARAM_TIMEOUT=2", "TDF_3_PARAM_TIMEDOWNLOAD=5") & Results("TDF", 3, "AVGSPEED")
+                          For n = 1 To 2
+                              ini &= Lines("TDF_" & n & "_PARAM_URL=http://127.0.0.1:8880/files/" & If(n = 1, 1, 20480), "TDF_" & n & "_PARAM_NUMTHREAD=" & n, "TDF_" & n & "_PARAM_RETRY=1", "TDF_" & n & "_PARAM_TIMEOUT=2", "TDF_" & n & "_PARAM_TIMEDOWNLOAD=5") & Results("TDF", n, "AVGSPEED AVGTIME AVGSIZE NUMTHREAD")
+                          Next
+                          Dim id = Probe.Configure(ini)
+                          BSWVars.TestRunning = True
+                          BSWcurl.ThreadDownloadFile()
+                          Dim p = Probe.Posts(id)
+                          Assert.Equal(3, p.Count)
+                          For n = 1 To 2
+                              Assert.Equal(CStr(n), Probe.Posted(p(n - 1), "TDF_NUMTHREAD_" & n))
+                              Assert.Equal(CStr(n * 10), Probe.Posted(p(n - 1), "TDF_AVGSIZE_" & n))
+                              Assert.True(Num(p(n - 1), "TDF_AVGSPEED_" & n) > 0)
+                              Assert.True(Num(p(n - 1), "TDF_AVGTIME_" & n) > 0)
+                          Next
+                          Assert.Equal("0", Probe.Posted(p(2), "TDF_AVGSPEED_3"))
+                          Assert.Equal(3, asked.Count)
+                          Assert.False(BSWVars.TestRunning)
+                      Finally
+                          empty.Stop()
+                      End Try
                   End Sub)
     End Sub
 
-    ''' <summary>Test 6: the stand-in's FTP file posts TMO 0 and TIM; an entry at a closed port posts TMO 1; one post.</summary>
+    ''' <summary>
+    ''' An FTP server on a free loopback port for one download: any RETR gets three 1000-byte
+    ''' chunks, each after a pause of ms.
+    ''' </summary>
+    Private Shared Function SlowFtp(ms As Integer) As Net.Sockets.TcpListener
+        Dim l As New Net.Sockets.TcpListener(Net.IPAddress.Loopback, 0)
+        l.Start()
+        Dim t As New Threading.Thread(Sub()
+                                          Try
+                                              Using c = l.AcceptTcpClient(), s = c.GetStream(), r As New StreamReader(s), w As New StreamWriter(s) With {.AutoFlush = True, .NewLine = vbCrLf}
+                                                  Dim data As Net.Sockets.TcpListener = Nothing
+                                                  w.WriteLine("220 ready")
+                                                  Do
+                                                      Dim cmd = r.ReadLine()
+                                                      Select Case cmd.Split(" "c)(0).ToUpper()
+                                                          Case "USER" : w.WriteLine("331 password")
+                                                          Case "PASS" : w.WriteLine("230 in")
+                                                          Case "PWD" : w.WriteLine("257 ""/""")
+                                                          Case "PASV"
+                                                              data = New Net.Sockets.TcpListener(Net.IPAddress.Loopback, 0)
+                                                              data.Start()
+                                                              Dim port = CType(data.LocalEndpoint, Net.IPEndPoint).Port
+                                                              w.WriteLine("227 Entering Passive Mode (127,0,0,1," & (port \ 256) & "," & (port Mod 256) & ")")
+                                                          Case "RETR"
+                                                              w.WriteLine("150 sending")
+                                                              Using d = data.AcceptTcpClient(), ds = d.GetStream()
+                                                                  For i = 1 To 3
+                                                                      Threading.Thread.Sleep(ms)
+                                                                      ds.Write(New Byte(999) {}, 0, 1000)
+                                                                  Next
+                                                              End Using
+                                                              w.WriteLine("226 done")
+                                                          Case Else : w.WriteLine("200 ok")
+                                                      End Select
+                                                  Loop
+                                              End Using
+                                          Catch ex As Exception
+                                          End Try
+                                      End Sub)
+        t.IsBackground = True
+        t.Start()
+        Return l
+    End Function
+
+    ''' <summary>
+    ''' Test 6: the stand-in's FTP file posts TMO 0 and TIM; an entry at a closed port posts TMO 1;
+    ''' a server that pauses between chunks within the entry's TIMEOUT posts TMO 0, one that pauses
+    ''' longer TMO 1; one post.
+    ''' </summary>
     <Fact>
     Public Sub FtpPostsTimeAndTimeoutOfEachEntry()
         Probe.Run(Sub()
-                      Dim id = Probe.Configure(Lines("[FTP]", "FTP1=127.0.0.1:2121", "PAR1=USR=pridenor;PWD=pridenor;FILE=qoe.bin;TIMEOUT=10",
-                                           "FTP2=127.0.0.1:" & ClosedPort(), "PAR2=USR=pridenor;PWD=pridenor;FILE=qoe.bin;TIMEOUT=5") & Results("FTP", 1, "TMO TIM") & Results("FTP", 2, "TMO"))
-                      BSWVars.TestRunning = True
-                      BSWFTP.FtpTest()
-                      Dim p = Probe.Posts(id)
-                      Assert.Single(p)
-                      Assert.Equal("0", Probe.Posted(p(0), "FTP_TMO_1"))
-                      Assert.True(Num(p(0), "FTP_TIM_1") > 0)
-                      Assert.Equal("1", Probe.Posted(p(0), "FTP_TMO_2"))
-                      Assert.False(BSWVars.TestRunning)
+                      Dim slow = SlowFtp(100), stalled = SlowFtp(3000)
+                      Try
+                          Dim id = Probe.Configure(Lines("[FTP]", "FTP1=127.0.0.1:2121", "PAR1=USR=pridenor;PWD=pridenor;FILE=qoe.bin;TIMEOUT=10",
+                                               "FTP2=127.0.0.1:" & ClosedPort(), "PAR2=USR=pridenor;PWD=pridenor;FILE=qoe.bin;TIMEOUT=5",
+                                               "FTP3=127.0.0.1:" & CType(slow.LocalEndpoint, Net.IPEndPoint).Port, "PAR3=USR=u;PWD=p;FILE=f;TIMEOUT=5",
+                                               "FTP4=127.0.0.1:" & CType(stalled.LocalEndpoint, Net.IPEndPoint).Port, "PAR4=USR=u;PWD=p;FILE=f;TIMEOUT=1") &
+                                               Results("FTP", 1, "TMO TIM") & Results("FTP", 2, "TMO") & Results("FTP", 3, "TMO") & Results("FTP", 4, "TMO"))
+                          BSWVars.TestRunning = True
+                          BSWFTP.FtpTest()
+                          Dim p = Probe.Posts(id)
+                          Assert.Single(p)
+                          Assert.Equal("0", Probe.Posted(p(0), "FTP_TMO_1"))
+                          Assert.True(Num(p(0), "FTP_TIM_1") > 0)
+                          Assert.Equal("1", Probe.Posted(p(0), "FTP_TMO_2"))
+                          Assert.Equal("0", Probe.Posted(p(0), "FTP_TMO_3"))
+                          Assert.Equal("1", Probe.Posted(p(0), "FTP_TMO_4"))
+                          Assert.False(BSWVars.TestRunning)
+                      Finally
+                          slow.Stop()
+                          stalled.Stop()
+                      End Try
                   End Sub)
     End Sub
 
