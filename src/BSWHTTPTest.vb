@@ -88,8 +88,8 @@ Module BSWHTTPTest
                     WebPageLoadTimerFirst.Reset()
                     Test.HTTPLoadCompleted = False
                     KillIE()
-                    WriteLog("PROCESSING SCRIPT", SCRIPT)
                     SCRIPT = BSWFillData.getItemString("HTTP", Test.ActionIndex, "SCRIPT", "")
+                    WriteLog("PROCESSING SCRIPT", SCRIPT)
 
                     SCRIPT = SCRIPT.Replace("@@URL", URL)
                     Try
@@ -181,7 +181,9 @@ Module BSWHTTPTest
                     End If
                     RET = RET & INI.GetString("WEB", "WEB_OUT_" & URL, -1) & "=1" + vbCrLf
 
-                    Test.Action = "FINISHED"
+                    ' The timed-out page has its record: the next page starts.
+                    Test.ActionIndex = Test.ActionIndex + 1
+                    Test.Action = "START"
 
                 Case "FINISHED"
                     Test.Action = "PROCESSING"

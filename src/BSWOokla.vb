@@ -184,10 +184,10 @@ Module BSWOokla
                                 DOWN = (CDbl(DOWN) / 1024).ToString.Replace(".", ",")
                             End If
                             If AARR(1).ToUpper = "MBPS" Then
-                                DOWN = Test.SpeedTestDown.ToString.Replace(".", ",")
+                                DOWN = CDbl(DOWN).ToString.Replace(".", ",")
                             End If
                             If AARR(1).ToUpper = "BPS" Then
-                                DOWN = (Test.SpeedTestDown * 1024).ToString.Replace(".", ",")
+                                DOWN = (CDbl(DOWN) * 1024).ToString.Replace(".", ",")
                             End If
                             WriteLog("DOWNLOAD", DOWN & " " & AARR(1))
                         Case 9
@@ -493,11 +493,12 @@ Module BSWOokla
                         If ProcessTestEcuador() Then Timer1.Tag = "DONE_EC"
                     Else
                         ' Completion here means the newest entry on the results history differs
-                        ' from the one saved in DDATE before the test. getLastPost also fills
-                        ' DOWN, UP, PING and SERVER, which DONE writes out.
+                        ' from the one saved in DDATE before the test; a page that did not load
+                        ' (empty text) is not a new entry. getLastPost also fills DOWN, UP,
+                        ' PING and SERVER, which DONE writes out.
                         If SCRIPT.ToLower.Contains("/web/speedtest") Then
                             DDX = getLastPost()
-                            If DDATE <> DDX Then
+                            If DDX <> "" And DDATE <> DDX Then
                                 Timer1.Tag = "DONE"
                             End If
                         Else
@@ -621,7 +622,7 @@ Module BSWOokla
 
                     WriteLog("SPD", Site & ": ↓" & Math.Round((SPD_DOWN_CNV / 1024), 0).ToString & " Mbps/ ↑" & Math.Round((SPD_UP_CNV / 1024), 0).ToString & " Mbps ")
 
-                    If CDbl(SPD_DOWN) > 0 Then
+                    If IsNumeric(SPD_DOWN) AndAlso CDbl(SPD_DOWN) > 0 Then
                         ' This path reads its output keys from the LSP section, not OKL.
                         RET = RET & INI.GetString("LSP", "OKL_DNL_" & Site, -1) & "=" & Math.Round((SPD_DOWN_CNV * 1024), 0).ToString & vbCrLf
                         RET = RET & INI.GetString("LSP", "OKL_UPL_" & Site, -1) & "=" & Math.Round((SPD_UP_CNV * 1024), 0).ToString & vbCrLf

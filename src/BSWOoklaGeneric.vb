@@ -40,8 +40,8 @@ Module BSWOoklaGeneric
                     ' These click coordinates are tied to the window position and browser size set
                     ' just above.
                     BSWMouse.DoClick(320, 235)
-                    ' A non-numeric timeout value makes CInt throw. The catch then stops the
-                    ' timers and the sniffer, and no report line is written for the test.
+                    ' A non-numeric timeout value makes CInt throw. The catch then logs it and
+                    ' reports the test as a timeout.
                     BSWTimer.StartTimer(CInt(BSWVars.INI.GetString("SND", "SND1_TIMEOUT", "300")))
 
                 Case "G"
@@ -97,10 +97,12 @@ Module BSWOoklaGeneric
 
         Catch e As Exception
             ' TestDone and TestTimeout stop the timers and the sniffer on the normal paths, and
-            ' this handler does the same when setup fails.
+            ' this handler does the same when setup fails, then reports the test as timed out.
+            BSWError.WriteError("Ookla Generic", e.Message)
             BSWTimer.StopTimer()
             BSWVars.SWTimer.Stop()
             Sniffer.StopSniffer()
+            TestTimeout()
         End Try
 
         BSW.Show()
@@ -171,53 +173,59 @@ Module BSWOoklaGeneric
 
             Application.DoEvents()
 
-            ' This header check gates the whole parse, the display update and TestDone. Without
-            ' it, a page still in progress would be reported as finished.
+            ' This header check gates the whole parse and the display update. Without it, a page
+            ' still in progress would be reported as finished.
             If lines.ToUpper.Contains("DOWNLOAD") Or lines.ToUpper.Contains("VELOCIDAD DE DESCARGA") Then
                 Dim divide() As String = lines.Split(vbNewLine)
                 For Each div In divide
                     Dim chop() As String = div.Split(" ")
-                    ' The label is the first space-separated word with its colon removed. The
-                    ' value is expected in the third word and the unit in the fourth, while
-                    ' latency has its value in the second word.
+                    ' The label is the first space-separated word with its colon removed, or the
+                    ' first three for the Spanish VELOCIDAD labels. The value is expected in the
+                    ' third word and the unit in the fourth (the fourth and fifth after a Spanish
+                    ' label), while latency has its value in the second word.
                     Dim tmp As String = chop(0).Replace(":", "").Trim
+                    If tmp = "VELOCIDAD" And chop.Length > 2 Then tmp = String.Join(" ", chop, 0, 3).Replace(":", "").Trim
 
-                    Select Case tmp
-                        Case "DOWNLOAD"
-                            BSWVars.Test.SpeedTestDown = chop(2).Trim.ToString
-                            If chop(3).ToUpper = "KBPS" Then BSWVars.Test.SpeedTestDown *= 1024
-                            If chop(3).ToUpper = "MBPS" Then BSWVars.Test.SpeedTestDown *= 1024 * 1024
-                            If chop(3).ToUpper = "BPS" Then BSWVars.Test.SpeedTestDown *= 1
-                            BSWError.WriteLog(TheItem & ":" & chop(0).Replace(":", "").Trim, BSWVars.Test.SpeedTestDown.ToString)
-                        Case "UPLOAD"
-                            BSWVars.Test.SpeedtestUp = chop(2).Trim.ToString
-                            If chop(3).ToUpper = "KBPS" Then BSWVars.Test.SpeedtestUp *= 1024
-                            If chop(3).ToUpper = "MBPS" Then BSWVars.Test.SpeedtestUp *= 1024 * 1024
-                            If chop(3).ToUpper = "BPS" Then BSWVars.Test.SpeedtestUp *= 1
-                            BSWError.WriteLog(TheItem & ":" & chop(0).Replace(":", "").Trim, BSWVars.Test.SpeedtestUp.ToString)
-                        Case "LATENCY"
-                            BSWVars.Test.SpeedTestPing = chop(1).Trim.ToString
-                            BSWError.WriteLog(TheItem & ":" & chop(0).Replace(":", "").Trim, BSWVars.Test.SpeedTestPing.ToString)
-                            ' Ending the poll depends on a latency line being found in the page
-                            ' text.
-                            StillProcessing = False
-                        Case "VELOCIDAD DE DESCARGA"
-                            BSWVars.Test.SpeedTestDown = chop(2).Trim.ToString
-                            If chop(3).ToUpper = "KBPS" Then BSWVars.Test.SpeedTestDown *= 1024
-                            If chop(3).ToUpper = "MBPS" Then BSWVars.Test.SpeedTestDown *= 1024 * 1024
-                            If chop(3).ToUpper = "BPS" Then BSWVars.Test.SpeedTestDown *= 1
-                            BSWError.WriteLog(TheItem & ":" & chop(0).Replace(":", "").Trim, BSWVars.Test.SpeedTestDown.ToString)
-                        Case "VELOCIDAD DE CARGA"
-                            BSWVars.Test.SpeedtestUp = chop(2).Trim.ToString
-                            If chop(3).ToUpper = "KBPS" Then BSWVars.Test.SpeedtestUp *= 1024
-                            If chop(3).ToUpper = "MBPS" Then BSWVars.Test.SpeedtestUp *= 1024 * 1024
-                            If chop(3).ToUpper = "BPS" Then BSWVars.Test.SpeedtestUp *= 1
-                            BSWError.WriteLog(TheItem & ":" & chop(0).Replace(":", "").Trim, BSWVars.Test.SpeedtestUp.ToString)
-                        Case "LATENCIA"
-                            BSWVars.Test.SpeedTestPing = chop(1).Trim.ToString
-                            BSWError.WriteLog(TheItem & ":" & chop(0).Replace(":", "").Trim, BSWVars.Test.SpeedTestPing.ToString)
-                            StillProcessing = False
-                    End Select
+                    ' A label line cut short of its value is passed over; the other lines are read.
+                    Try
+                        Select Case tmp
+                            Case "DOWNLOAD"
+                                BSWVars.Test.SpeedTestDown = chop(2).Trim.ToString
+                                If chop(3).ToUpper = "KBPS" Then BSWVars.Test.SpeedTestDown *= 1024
+                                If chop(3).ToUpper = "MBPS" Then BSWVars.Test.SpeedTestDown *= 1024 * 1024
+                                If chop(3).ToUpper = "BPS" Then BSWVars.Test.SpeedTestDown *= 1
+                                BSWError.WriteLog(TheItem & ":" & chop(0).Replace(":", "").Trim, BSWVars.Test.SpeedTestDown.ToString)
+                            Case "UPLOAD"
+                                BSWVars.Test.SpeedtestUp = chop(2).Trim.ToString
+                                If chop(3).ToUpper = "KBPS" Then BSWVars.Test.SpeedtestUp *= 1024
+                                If chop(3).ToUpper = "MBPS" Then BSWVars.Test.SpeedtestUp *= 1024 * 1024
+                                If chop(3).ToUpper = "BPS" Then BSWVars.Test.SpeedtestUp *= 1
+                                BSWError.WriteLog(TheItem & ":" & chop(0).Replace(":", "").Trim, BSWVars.Test.SpeedtestUp.ToString)
+                            Case "LATENCY"
+                                BSWVars.Test.SpeedTestPing = chop(1).Trim.ToString
+                                BSWError.WriteLog(TheItem & ":" & chop(0).Replace(":", "").Trim, BSWVars.Test.SpeedTestPing.ToString)
+                                ' Ending the poll depends on a latency line being found in the page
+                                ' text.
+                                StillProcessing = False
+                            Case "VELOCIDAD DE DESCARGA"
+                                BSWVars.Test.SpeedTestDown = chop(3).Trim.ToString
+                                If chop(4).ToUpper = "KBPS" Then BSWVars.Test.SpeedTestDown *= 1024
+                                If chop(4).ToUpper = "MBPS" Then BSWVars.Test.SpeedTestDown *= 1024 * 1024
+                                If chop(4).ToUpper = "BPS" Then BSWVars.Test.SpeedTestDown *= 1
+                                BSWError.WriteLog(TheItem & ":" & chop(0).Replace(":", "").Trim, BSWVars.Test.SpeedTestDown.ToString)
+                            Case "VELOCIDAD DE CARGA"
+                                BSWVars.Test.SpeedtestUp = chop(3).Trim.ToString
+                                If chop(4).ToUpper = "KBPS" Then BSWVars.Test.SpeedtestUp *= 1024
+                                If chop(4).ToUpper = "MBPS" Then BSWVars.Test.SpeedtestUp *= 1024 * 1024
+                                If chop(4).ToUpper = "BPS" Then BSWVars.Test.SpeedtestUp *= 1
+                                BSWError.WriteLog(TheItem & ":" & chop(0).Replace(":", "").Trim, BSWVars.Test.SpeedtestUp.ToString)
+                            Case "LATENCIA"
+                                BSWVars.Test.SpeedTestPing = chop(1).Trim.ToString
+                                BSWError.WriteLog(TheItem & ":" & chop(0).Replace(":", "").Trim, BSWVars.Test.SpeedTestPing.ToString)
+                                StillProcessing = False
+                        End Select
+                    Catch ex As IndexOutOfRangeException
+                    End Try
 
                 Next
 
@@ -239,15 +247,13 @@ Module BSWOoklaGeneric
                 BSWVars.Test.BandwidthDownAverage = BSWTools.CalculateAverageDownload()
                 BSWVars.Test.DNS = 0
 
-                ' TestDone runs whenever the page contains the header, whether or not a latency
-                ' line was matched.
-                TestDone()
-
             End If
         Catch E As Exception
             Dim TheText As String = E.Message
         End Try
 
+        ' TestDone runs once, when either pass has matched a latency line and polling ends.
+        If Not StillProcessing Then TestDone()
         Return StillProcessing
     End Function
 
@@ -294,7 +300,7 @@ Module BSWOoklaGeneric
             ' If no running average was gathered, the report falls back to the last BandwidthDown
             ' value.
             If BSWVars.Test.BandwidthDownAverage = 0 Then BSWVars.Test.BandwidthDownAverage = BSWVars.Test.BandwidthDown
-            BSW.VIDEOPAUSE.Text = "NAC:" & BSWVars.Test.SpeedTestDown.ToString & " Mbps/" & BSWVars.Test.SpeedtestUp.ToString & " Mbps " & BSWVars.Test.SpeedTestPing.ToString & " ms"
+            BSW.VIDEOPAUSE.Text = "NAC:" & BSWVars.Test.SpeedTestDown.ToString & " bps/" & BSWVars.Test.SpeedtestUp.ToString & " bps " & BSWVars.Test.SpeedTestPing.ToString & " ms"
 
             Select Case TheItem
                 Case "I"

@@ -262,8 +262,9 @@ Module BSWScript
                         Dim stx As String = JoinString(str2, 3)
                         Dim tint As Integer = str2(2).Trim
 
+                        ' Characters that SendKeys reads as codes are sent in braces, as themselves.
                         For j = 0 To stx.Length - 1
-                            SendKeys.Send(stx(j))
+                            SendKeys.Send(If("+^%~{}()[]".Contains(stx(j)), "{" & stx(j) & "}", stx(j)))
                             Sleep(tint)
                         Next
                         Sleep(str2(1).Trim)

@@ -29,9 +29,9 @@ Module BSWYouTube
         Dim OSmajorV As String
         Dim resp = Nothing
 
-        ' Any platform name other than "Win32NT" makes this return True.
+        ' A 64-bit system, or any platform name other than "Win32NT", makes this return True.
         OSmajorV = My.Computer.Info.OSPlatform.ToString
-        If OSmajorV = "Win32NT" Then
+        If OSmajorV = "Win32NT" And Not Environment.Is64BitOperatingSystem Then
             resp = False
         Else
             resp = True
@@ -42,7 +42,8 @@ Module BSWYouTube
     End Function
 
     ''' <summary>
-    ''' Untyped and module-level, so the count survives between runs. It is only reset at 100.
+    ''' Untyped and module-level, so the count survives between runs. It is reset at 100 and
+    ''' when a start fails.
     ''' </summary>
     Private VideoCounter = 0
 
@@ -89,7 +90,7 @@ Module BSWYouTube
 
             AuxHTML5 = strHTML5
 
-            ' XP forces HTML5 off and a non-Win32NT platform forces it on. strHTML5 is a String,
+            ' XP forces HTML5 off and a 64-bit or non-Win32NT system forces it on. strHTML5 is a String,
             ' so these cases put "False" or "True" in the URL, while a configured value is
             ' lower-cased.
             If isWindowsXP() Then
@@ -107,7 +108,7 @@ Module BSWYouTube
                 BSWVars.Test.VideoHash = WebLink
 
                 ' Drops a two-character suffix that starts with a dot, e.g. "abc.1" becomes "abc".
-                ' A one-character link throws here, and the Catch then ends the run.
+                ' A one-character link throws here, and the Catch then ends the run and logs it.
                 If BSWVars.Test.VideoHash.Substring(BSWVars.Test.VideoHash.Length - 2, 1) = "." Then
                     BSWVars.Test.VideoHash = BSWVars.Test.VideoHash.Substring(0, BSWVars.Test.VideoHash.Length - 2)
                 End If
@@ -161,7 +162,9 @@ Module BSWYouTube
             End If
         Catch ex As Exception
             ' On any failure the timers and sniffer stop and the run is marked not running.
-            ' VideoCounter keeps its value.
+            ' VideoCounter starts over, so the next run begins again at YOU1.
+            BSWError.WriteError("YouTube", ex.Message)
+            VideoCounter = 0
             BSW.YouTubeTimer2.Stop()
             BSWTimer.StopTimer()
             BSWVars.SWTimer.Stop()

@@ -47,17 +47,22 @@ Public Class CaptureScreen
             bm = New Bitmap(Width, Height, PixelFormat.Format32bppArgb)
             gr = Graphics.FromImage(bm) 'bm
             gr.CopyFromScreen(Left, Top, 0, 0, New Size(Width, Height))
+            ' The capture it replaces is released.
             If id = 1 Then
+                If BMP1 IsNot Nothing Then BMP1.Dispose()
                 BMP1 = bm.Clone
             End If
             If id = 2 Then
+                If BMP2 IsNot Nothing Then BMP2.Dispose()
                 BMP2 = bm.Clone
             End If
 
             gr.Dispose()
             gr = Nothing
+            bm.Dispose()
 
         Catch ex As Exception
+            BSWError.WriteError("CaptureScreen", ex.Message)
         End Try
     End Sub
 
@@ -105,6 +110,7 @@ Public Class CaptureScreen
                 If Not Changed Then Exit For
             Next
         Catch ex As Exception
+            Changed = False
         End Try
         Return Changed
     End Function
@@ -142,6 +148,9 @@ Public Class CaptureScreen
     Public Sub Display()
         BSW.PictureBox1.Visible = True
         BSW.PictureBox2.Visible = True
+        ' The images shown before are released.
+        If BSW.PictureBox1.Image IsNot Nothing Then BSW.PictureBox1.Image.Dispose()
+        If BSW.PictureBox2.Image IsNot Nothing Then BSW.PictureBox2.Image.Dispose()
         BSW.PictureBox1.Image = BMP1.Clone
         BSW.PictureBox2.Image = BMP2.Clone
         ' DoEvents lets both picture boxes paint before the wait.
@@ -166,6 +175,7 @@ Public Class CaptureScreen
                 If Not Changed Then Exit For
             Next
         Catch ex As Exception
+            Changed = False
         End Try
         Return Changed
 
@@ -192,6 +202,7 @@ Public Class CaptureScreen
                 If Not Changed Then Exit For
             Next
         Catch ex As Exception
+            Changed = False
         End Try
 
         Return Changed

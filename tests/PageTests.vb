@@ -61,7 +61,7 @@ Public Class PageTests
     ''' <summary>
     ''' 4: START holds until the page holds "&lt;/HTML&gt;" or its hard-coded 40 s countdown ends;
     ''' the test ends that countdown once the hold has lasted 1 s. TIMEOUT reports TMO 1 and the
-    ''' page's OUT key, DONE posts and stops HTTPTimer.
+    ''' page's OUT key, once, and the next page starts; DONE posts and stops HTTPTimer.
     ''' </summary>
     <Fact>
     Public Sub HttpPageTimesOut()
@@ -70,9 +70,9 @@ Public Class PageTests
                       Dim held As New Stopwatch
                       Dim w As System.Windows.Forms.Timer = Nothing
                       Dim id As String = RunCode("4", Ini("[HTTP]", "HTTP_1_PARAM_URL=" & url, "HTTP_1_RESULT_TMO=HTTP_TMO_1", "HTTP_1_RESULT_TCP=HTTP_TCP_1", "HTTP_1_RESULT_DNS=HTTP_DNS_1",
-                                                          "[WEB]", "WEB_OUT_" & url & "=HTTP_OUT_1"), 20,
+                                                          "HTTP_2_PARAM_URL=" & url & "2", "HTTP_2_RESULT_TMO=HTTP_TMO_2", "[WEB]", "WEB_OUT_" & url & "=HTTP_OUT_1"), 20,
                                                  Sub() w = Watch(Sub()
-                                                                     If BSWVars.Test.Action = "PROCESSING" AndAlso Probe.Window.PingTestLabel.Text = url Then
+                                                                     If BSWVars.Test.Action = "PROCESSING" AndAlso Probe.Window.PingTestLabel.Text.StartsWith(url) Then
                                                                          held.Start()
                                                                          If held.Elapsed.TotalSeconds >= 1 Then BSWTimer.StartTimer(0)
                                                                      End If
@@ -82,10 +82,11 @@ Public Class PageTests
                       Assert.Equal("DONE", BSWVars.Test.Action)
                       Assert.False(Probe.Window.HTTPTimer.Enabled)
                       Dim body As String = Finish(id)
-                      Assert.Equal("1", Probe.Posted(body, "HTTP_TMO_1"))
-                      Assert.Equal("1", Probe.Posted(body, "HTTP_OUT_1"))
+                      Assert.Equal({"HTTP_TMO_1 1"}, Lines(body).Where(Function(l) l.StartsWith("HTTP_TMO_1 ")))
+                      Assert.Equal({"HTTP_OUT_1 1"}, Lines(body).Where(Function(l) l.StartsWith("HTTP_OUT_1 ")))
                       Assert.NotNull(Probe.Posted(body, "HTTP_TCP_1"))
                       Assert.True(CInt(Probe.Posted(body, "HTTP_DNS_1")) >= 0)
+                      Assert.Equal("1", Probe.Posted(body, "HTTP_TMO_2"))
                   End Sub)
     End Sub
 
@@ -442,5 +443,11 @@ Public Class PageTests
         Assert.False(swapped.Compare2(0))
         Assert.False(swapped.CompareT(3))
         Assert.False(swapped.Compare3(0))
+
+        ' Any failure, such as missing bitmaps, answers False.
+        Dim none As New CaptureScreen
+        Assert.False(none.Compare2(0))
+        Assert.False(none.CompareAB(0, 0))
+        Assert.False(none.Compare3(0))
     End Sub
 End Class
