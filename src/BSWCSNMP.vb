@@ -202,9 +202,9 @@ Public Class BSWCSNMP
             Dim vNOKper As Integer = 0
             Dim vSwitch As Integer = 0
             Dim Sum As Integer = 0
-            ' dayMin holds slots 0 to 20, so an interval above 20 overruns it and the Catch ends
-            ' the method with nothing written.
+            ' dayMin is widened to hold slots 0 to interval.
             Dim interval As Integer = Round(60 / (Serial.Length / 2))
+            ReDim dayMin(interval)
             Dim INIPATH As String = "c:\pridenor\" & interval.ToString & "MIN.ini"
             For i As Integer = 0 To interval
                 ' A missing key reads as -1, which counts as neither OK nor NOK and adds nothing

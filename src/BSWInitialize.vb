@@ -27,18 +27,19 @@ Module BSWInitialize
                 INI.WriteStringTo("QOE", "QOE", "Install", "install")
             End If
 
-            If Not SERVER1.ToUpper.Contains("HTTP://") Then
+            ' An address with either web scheme keeps it.
+            If Not SERVER1.ToUpper.Contains("HTTP://") And Not SERVER1.ToUpper.Contains("HTTPS://") Then
                 SERVER1 = "http://" & SERVER1
             End If
-            If Not SERVER2.ToUpper.Contains("HTTP://") Then
+            If Not SERVER2.ToUpper.Contains("HTTP://") And Not SERVER2.ToUpper.Contains("HTTPS://") Then
                 SERVER2 = "http://" & SERVER2
             End If
-            If Not ServerSEC.ToUpper.Contains("HTTP://") Then
+            If Not ServerSEC.ToUpper.Contains("HTTP://") And Not ServerSEC.ToUpper.Contains("HTTPS://") Then
                 ServerSEC = "http://" & ServerSEC
             End If
 
         Catch ex As Exception
-
+            WriteError("Initialize", ex.Message)
         End Try
 
         WriteLog("SERVER", ServerSEC)
@@ -101,7 +102,7 @@ Module BSWInitialize
             BSW.VIDEOPAUSE.Text = ""
 
         Catch ex As Exception
-
+            WriteError("Initialize", ex.Message)
         End Try
         BSWSyncFromServer.SYNC()
         Sniffer.Register()

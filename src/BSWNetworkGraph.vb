@@ -153,8 +153,8 @@ Module BSWNetworkGraph
                 ' list.
                 If Pridenor.BSW.Znet.GraphPane.CurveList.Count = 0 Then
 
-                    curveUP = Pridenor.BSW.Znet.GraphPane.AddCurve("Up", pointListDW, Color.Green, ZedGraph.SymbolType.None)
-                    curveDW = Pridenor.BSW.Znet.GraphPane.AddCurve("Down", pointListUP, Color.Red, ZedGraph.SymbolType.None)
+                    curveUP = Pridenor.BSW.Znet.GraphPane.AddCurve("Up", pointListUP, Color.Green, ZedGraph.SymbolType.None)
+                    curveDW = Pridenor.BSW.Znet.GraphPane.AddCurve("Down", pointListDW, Color.Red, ZedGraph.SymbolType.None)
                     curveDW.Line.Width = 1
                     curveUP.Line.Width = 1
                     curveUP.Line.IsAntiAlias = False

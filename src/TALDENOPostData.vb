@@ -159,9 +159,10 @@ Module BSWPostData
             BSWVars.INI.counterAdd("POST_ERROR")
 
             ' Failed bodies go to the POST folder for RetryPost. RET is cleared either way, so the
-            ' data is resent only from that file. This folder is not created here, so a failed
-            ' write leaves the function once the Finally has run.
-            Dim postsec As String = "c:\pridenor\POST\" + DateAndTime.Now.ToShortDateString.Replace("-", "").Replace("/", "") + "-" + DateAndTime.Now.ToShortTimeString.Replace(":", "") + ".dat"
+            ' data is resent only from that file, whose name is unique so that no earlier body is
+            ' replaced. This folder is not created here, so a failed write leaves the function once
+            ' the Finally has run.
+            Dim postsec As String = "c:\pridenor\POST\" + DateAndTime.Now.ToShortDateString.Replace("-", "").Replace("/", "") + "-" + DateAndTime.Now.ToShortTimeString.Replace(":", "") + "-" + Guid.NewGuid.ToString("N") + ".dat"
             System.IO.File.WriteAllText(postsec, postBody)
             BSWVars.RET = ""
             ok = False

@@ -35,6 +35,7 @@ Public Class CycleTests
                           Assert.Equal(g, BSWVars.APPGUID)
                           Assert.Equal(g, BSWVars.INI.GetStringFrom("QOE", "QOE", "GUID", ""))
                           Assert.Equal(Probe.Server, BSWVars.ServerSEC)
+                          Assert.Equal("http://" & first, BSWVars.SERVER1)
                           Assert.Equal(ini, File.ReadAllText("c:\pridenor\pridenor.ini"))
                           Assert.Equal({"XY", id, "S" & id, "XY"}, {BSWVars.Serial, BSWVars.BMONITORID, BSWVars.SERIE, w.SSYNC.Text})
                           Assert.True(w.Visible)
@@ -77,8 +78,8 @@ Public Class CycleTests
 
     ''' <summary>
     ''' PostData sends u, UTC (= u + offset), offset, GUID, HOST, SERIALNUMBER and the RET lines as
-    ''' "KEY value" with dot decimals, dropping -1 keys; with the server down the body is kept in
-    ''' c:\pridenor\POST, and RetryPost sends it as it is and deletes it.
+    ''' "KEY value" with dot decimals, dropping -1 keys; with the server down each body is kept in
+    ''' its own file in c:\pridenor\POST, and RetryPost sends them as they are and deletes them.
     ''' </summary>
     <Fact>
     Public Sub PostDataSendsOrKeepsForRetry()
@@ -104,13 +105,17 @@ Public Class CycleTests
                       BSWVars.RET = "C=2" & vbCrLf
                       Assert.False(BSWPostData.PostData())
                       Assert.Equal("", BSWVars.RET)
-                      Dim kept As String = File.ReadAllText(Directory.GetFiles(PostDir).Single)
-                      Assert.Equal("2", Probe.Posted(kept, "C"))
+                      BSWVars.RET = "D=3" & vbCrLf
+                      Assert.False(BSWPostData.PostData())
+                      Dim kept As List(Of String) = Directory.GetFiles(PostDir).Select(Function(f) File.ReadAllText(f)).ToList()
+                      Assert.Equal({"2", "3"}, kept.Select(Function(k) If(Probe.Posted(k, "C"), Probe.Posted(k, "D"))).OrderBy(Function(v) v))
 
                       File.WriteAllText(Q, "[QOE]" & vbCrLf & "SERVER=" & Probe.Server & vbCrLf)
                       BSWVars.ServerSEC = Probe.Server
                       BSWPostData.RetryPost()
-                      Assert.Equal({body, kept}, Probe.Posts(id))
+                      Dim posts As List(Of String) = Probe.Posts(id)
+                      Assert.Equal(body, posts(0))
+                      Assert.Equal(kept.OrderBy(Function(k) k), posts.Skip(1).OrderBy(Function(k) k))
                       Assert.Empty(Directory.GetFiles(PostDir))
                   End Sub)
     End Sub

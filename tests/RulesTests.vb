@@ -62,4 +62,19 @@ Public Class RulesTests
         sample(60)
         Assert.Equal(30.0, BSWTools.CalculateAverageDownload())
     End Sub
+
+    ''' <summary>
+    ''' Calculate reads every slot of the hour: with a serial of two codes there are 60, and 45
+    ''' zeros and 15 ones give SUM 15, ZERO 75 and ONE 25.
+    ''' </summary>
+    <Fact>
+    Public Sub SnmpCalculatesEverySlotOfTheHour()
+        Probe.Run(Sub()
+                      BSWVars.Serial = "3D"
+                      File.WriteAllText("c:\pridenor\60MIN.ini", "[K]" & vbCrLf & String.Concat(Enumerable.Range(0, 60).Select(Function(i) "V" & i & "=" & If(i < 45, 0, 1) & vbCrLf)))
+                      Dim r As New BSWCSNMP
+                      r.Calculate("K", ";")
+                      Assert.Equal({15, 75, 25}, {"SUM", "ZERO", "ONE"}.Select(Function(k) BSWVars.INI.GetIntegerFrom("c:\pridenor\60MIN.ini", "K", k, -1)))
+                  End Sub)
+    End Sub
 End Class
