@@ -6,6 +6,8 @@ Module BSWReverseTraceroute
     Dim PageTR As String = ""
 
     Sub Start()
+        ' The host is read first, so the form shows this run's host.
+        Host = BSWVars.INI.GetString("MAIN", "SERVER", "")
         BeginsForms()
         BSWError.WriteLog("TracerRoute", "Inicio")
         BSWVars.Test.ActionIndex = 0
@@ -16,7 +18,6 @@ Module BSWReverseTraceroute
         ' Called before the loop so the first test runs at the first entry with its settings
         ' already loaded.
         getPivoteTest()
-        Host = BSWVars.INI.GetString("MAIN", "SERVER", "")
         ' getPivoteTest raises ActionIndex at least once per call, so this loop ends once the
         ' index reaches 100.
         While BSWVars.Test.ActionIndex < 100
@@ -130,7 +131,11 @@ Module BSWReverseTraceroute
             BSWError.WriteLog("TracerRoute", "ERROR Parseo: " & ex.ToString)
         End Try
 
-        Return SSWebClient.DownloadString(URL)
+        Try
+            Return SSWebClient.DownloadString(URL)
+        Finally
+            SSWebClient.Dispose()
+        End Try
 
     End Function
 

@@ -137,8 +137,9 @@ Public Class BSWTracerout
     ' HACER TRACE ROUTING
     Private Sub doTracerout()
 
-        ' If TOUT is not an integer, Parse throws and nothing below runs: no timeout, no trace
-        ' thread, and the dialog stays open until Cancel. TOUT "30" gives a 30000 ms interval.
+        ' If TOUT is not an integer, Parse throws and nothing below runs: no timeout and no trace
+        ' thread, so the error is logged and the dialog closes with Cancel. TOUT "30" gives a
+        ' 30000 ms interval.
         Try
             ' SETEAR TIMEOUT
             Timer1.Interval = Integer.Parse(TOUT) * 1000
@@ -160,7 +161,8 @@ Public Class BSWTracerout
             t.Start()
 
         Catch ex As Exception
-
+            BSWError.WriteError("Tracerout", ex.Message)
+            DialogResult = Windows.Forms.DialogResult.Cancel
         End Try
     End Sub
 
@@ -325,9 +327,9 @@ Public Class BSWTracerout
                 End If
 
 
-                ' The CMD prompt that follows tracert contains the drive, and it is the only end
-                ' marker, because the process does not exit under /k.
-                If leer2.Contains("C:") Or leer2.Contains("c:") Then
+                ' The CMD prompt that follows tracert names a drive root (":\", on any drive), and
+                ' it is the only end marker, because the process does not exit under /k.
+                If leer2.Contains(":\") Then
                     Me.Invoke(agregarLineaDel, "fin:PRIDENOR" + vbLf)
                     Exit While
                 End If
@@ -400,14 +402,18 @@ Public Class BSWTracerout
             Me.Invoke(agregarLineaDel, "TOTAL:" + TOTAL + vbLf)
             Invoke(DelegadoAgregarTotalDel, TOTAL)
             ' MOSTRAR EL PROMEDIO ARITMETICO
-            AVG = Int(PromedioTotal / (Pass - 1 - Efectivos)).ToString.Trim()
-            ' AVG above is TOTAL divided by the hops that gave a time, truncated by Int. For 5
-            ' hops with one "*" and a total of 41, the result is Int(41 / 4) = 10.
+            AVG = If(Pass - 1 - Efectivos > 0, Int(PromedioTotal / (Pass - 1 - Efectivos)), 0).ToString.Trim()
+            ' AVG above is TOTAL divided by the hops that gave a time, truncated by Int, and 0
+            ' when none did. For 5 hops with one "*" and a total of 41, the result is
+            ' Int(41 / 4) = 10.
             Me.Invoke(agregarLineaDel, "AVG:" + AVG + vbLf)
             Invoke(DelegadoAgregarAVGDel, AVG)
 
             ' CERRAR ENTURACION
             salida.Close()
+            ' Under /k the shell stays open after tracert: it is ended here.
+            If Not proceso.HasExited Then proceso.Kill()
+            proceso.Dispose()
 
             Return "Tracerout... OK"
         Catch ex As Exception

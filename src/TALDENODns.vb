@@ -8,7 +8,7 @@ Module BSWDns
         Try
             BSWError.WriteLog("CalculateDNS", ppage)
             Dim paramCount(30) As Integer
-            If ppage.Substring(0, 5).ToUpper <> "HTTP:" And ppage.Substring(0, 4).ToUpper <> "FTP:" Then ppage = "http://" & ppage
+            If ppage.Substring(0, 5).ToUpper <> "HTTP:" And ppage.Substring(0, 4).ToUpper <> "FTP:" And Not ppage.ToUpper.StartsWith("HTTPS:") Then ppage = "http://" & ppage
             Dim u As New Uri(ppage)
             Dim tms As Long = -1
             Dim proc As New System.Diagnostics.Process()

@@ -91,11 +91,12 @@ Module BSWPing
             MyReader = Proc.StandardOutput.ReadToEnd()
             Proc.WaitForExit()
             Application.DoEvents()
-            Proc = Nothing
+            Proc.Dispose()
             ' Split with vbCrLf uses only its first character, so every line after the first keeps
             ' a leading line feed; this only changes the first token of each line.
             RunIt = MyReader.Split(vbCrLf)
         Catch ex As Exception
+            BSWError.WriteError("RunIt", ex.Message)
             RunIt = Nothing
         End Try
         Proc = Nothing
@@ -194,11 +195,11 @@ Module BSWPing
                 'DG support
                 If PINGTO.ToUpper = "DG" Then
                     ' A "DG" target is replaced by the MyDG gateway. Under NAT with REGISTERNAT
-                    ' "NO", the text "NOT FOR NAT" becomes the target and is still passed to the
-                    ' DNS check and the ping tool.
+                    ' "NO", the target is "NOT FOR NAT" and it is skipped.
                     If myIP.ToUpper = "NAT" Then
                         If REGISTERNAT = "NO" Then
                             PINGTO = "NOT FOR NAT"
+                            GoTo NEXTPING
 
                         Else
                             PINGTO = MyDG()
@@ -221,8 +222,8 @@ Module BSWPing
                 REC = "0"
                 LOS = "0"
 
-                ' Total is reused here. Nothing changes it after this reset, so PNG_OUT always
-                ' carries 0.
+                ' Total is reused here. Nothing changes it after this reset, so PNG_OUT carries 0
+                ' for a target that answered; a timeout sends 1.
                 Total = 0
 
                 BSW.ActionStatus.Text = PINGTO
@@ -315,8 +316,8 @@ Module BSWPing
                     Else
                         BSW.httpstatus.Text = "Ping Timeout"
                         Application.DoEvents()
-                        ' A timeout sends only the PNG_OUT line plus TMO 1.
-                        BSWVars.RET &= BSWVars.INI.GetString("PNG", "PNG_OUT_" & PINGTO, -1) & "=" & Total.ToString & vbCrLf
+                        ' A timeout sends only the PNG_OUT line, set to 1, plus TMO 1.
+                        BSWVars.RET &= BSWVars.INI.GetString("PNG", "PNG_OUT_" & PINGTO, -1) & "=1" & vbCrLf
                         BSWFillData.fillHeader("PNG", i)
 
                         If BSWVars.Test.DNS >= 0 Then

@@ -4,7 +4,7 @@ Public Class NetworkRuleTests
 
     ''' <summary>
     ''' The INI key PNG&lt;i&gt; wins over the item URL and its lines are keyed by the target; an
-    ''' unresolvable target posts TMO 1, PNG_OUT 0 and its DNS time, and no times; one post per run.
+    ''' unresolvable target posts TMO 1, PNG_OUT 1 and its DNS time, and no times; one post per run.
     ''' </summary>
     <Fact>
     Public Sub PingReadsTargetsAndReportsALostOne()
@@ -20,16 +20,16 @@ Public Class NetworkRuleTests
                       Assert.Equal("2", Probe.Posted(p(0), "PNG_SND_IP"))
                       Assert.True(Integer.Parse(Probe.Posted(p(0), "PNG_AVG_IP")) >= 0)
                       Assert.Equal("1", Probe.Posted(p(0), "PNG_TMO_2"))
-                      Assert.Equal("0", Probe.Posted(p(0), "PNG_OUT_LOST"))
+                      Assert.Equal("1", Probe.Posted(p(0), "PNG_OUT_LOST"))
                       Assert.Null(Probe.Posted(p(0), "PNG_AVG_2"))
                       Assert.True(NetworkTests.Num(p(0), "PNG_DNS_2") >= 0)
                   End Sub)
     End Sub
 
     ''' <summary>
-    ''' Traceroutes from the serial: a target that does not resolve gives no hops; an entry without
-    ''' URL is skipped; a hop with an IPv6 address counts as a hop but not as answered; a trace that
-    ''' outlasts TOUT posts TMO 0.
+    ''' Traceroutes from the serial: a target that does not resolve gives no hops and AVG 0; an entry
+    ''' without URL is skipped; a hop with an IPv6 address counts as a hop but not as answered; a
+    ''' trace that outlasts TOUT posts TMO 0.
     ''' </summary>
     <Fact>
     Public Sub TracerouteCountsHopsAndTimesOut()
@@ -40,12 +40,11 @@ Public Class NetworkRuleTests
                       Next
                       Dim id = Probe.Configure(ini)
                       NetworkTests.RunTraceroutes(30)
-                      ' The timed-out dialog's timer and trace thread run on for about 2 s more. Not asserted
-                      ' (reported bugs): entry 1 posts AVG "NaN", and entry 4 posts again on the next tick.
+                      ' The timed-out dialog's trace thread runs on for about 2 s more, and posts nothing.
                       Probe.WaitUntil(Function() False, 3)
                       Dim p = Probe.Posts(id)
-                      Assert.True(p.Count >= 3)
-                      Assert.Equal({"0", "0", "0", "1"}, {"HOPS", "HOPOK", "HOPX", "TMO"}.Select(Function(k) Probe.Posted(p(0), "TCT_" & k & "_1")))
+                      Assert.Equal(3, p.Count)
+                      Assert.Equal({"0", "0", "0", "1", "0"}, {"HOPS", "HOPOK", "HOPX", "TMO", "AVG"}.Select(Function(k) Probe.Posted(p(0), "TCT_" & k & "_1")))
                       Assert.Equal({"1", "0", "0", "1", "1"}, {"HOPS", "HOPOK", "FIN", "AVG", "TMO"}.Select(Function(k) Probe.Posted(p(1), "TCT_" & k & "_3")))
                       Assert.Equal("0", Probe.Posted(p(2), "TCT_TMO_4"))
                   End Sub)
@@ -140,4 +139,16 @@ Public Class NetworkRuleTests
                   End Sub)
     End Sub
 
+    ''' <summary>
+    ''' CalculateDNS keys its lines by the page's host, whatever its web scheme.
+    ''' </summary>
+    <Fact>
+    Public Sub DnsKeysLinesByThePageHost()
+        Probe.Run(Sub()
+                      Probe.Configure(NetworkTests.Lines("[DNS]", "DNS_OUT_localhost=DNS_OUT_L"))
+                      BSWDns.CalculateDNS("https://localhost/page")
+                      Assert.Contains("DNS_OUT_L=", BSWVars.RET)
+                      BSWVars.RET = ""
+                  End Sub)
+    End Sub
 End Class
