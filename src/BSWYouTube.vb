@@ -90,8 +90,8 @@ Module BSWYouTube
 
             AuxHTML5 = strHTML5
 
-            ' XP forces HTML5 off and a 64-bit or non-Win32NT system forces it on. strHTML5 is a String,
-            ' so these cases put "False" or "True" in the URL, while a configured value is
+            ' XP forces HTML5 off and a 64-bit or non-Win32NT system forces it on. strHTML5 is a
+            ' String, so these cases put "False" or "True" in the URL, while a configured value is
             ' lower-cased.
             If isWindowsXP() Then
                 strHTML5 = False
