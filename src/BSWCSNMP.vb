@@ -200,7 +200,6 @@ Public Class BSWCSNMP
             Dim VNOK As Integer = 0
             Dim vOKper As Integer = 0
             Dim vNOKper As Integer = 0
-            Dim vSwitch As Integer = 0
             Dim Sum As Integer = 0
             ' dayMin is widened to hold slots 0 to interval.
             Dim interval As Integer = Round(60 / (Serial.Length / 2))

@@ -41,7 +41,6 @@ Module BSWFTP
     Sub runftp(ByVal sender As Object, ByVal e As DoWorkEventArgs)
         Try
             Dim w As New Stopwatch
-            Dim worker As BackgroundWorker = CType(sender, BackgroundWorker)
             w.Start()
             Dim idx As Integer = e.Argument
             Dim url As String = INI.GetString("FTP", "FTP" & idx.ToString, "")

@@ -55,7 +55,6 @@ Module BSWHTTPTest
                             Try
                                 status = WebBrowser1.DocumentText.ToUpper.Contains("</HTML>")
                             Catch ex As Exception
-                                Dim msg1 As String = ex.Message
                             End Try
                             Application.DoEvents()
                             If TimeOut() Then

@@ -215,7 +215,7 @@ Module BSWMain
                                 Dim time_out As String = BSWFillData.getItemString("TCT", ss, "TOUT", "")
 
                                 If (Not url.Equals(String.Empty)) Then
-                                    Dim resp As String = BSWTracerout.Start(url, True, CStr(ss), n_hop, time_out)
+                                    BSWTracerout.Start(url, True, CStr(ss), n_hop, time_out)
 
                                 End If
                             Catch ex As Exception

@@ -125,9 +125,6 @@ Module BSWNetworkGraph
 
                 Dim pointListAVGUP As New ZedGraph.PointPairList
                 Dim pointListAVGDW As New ZedGraph.PointPairList
-
-                Dim avg As Integer = 0
-
                 For i = 0 To 200
 
                     ' Maps the last 21 samples to x 0..20, so i = 180 gives 0 and i = 200 gives
@@ -203,17 +200,7 @@ Module BSWNetworkGraph
                 Pridenor.BSW.MAXDownBar.Text = BSWVars.Test.BandwidthDown.ToString & "▼"
                 Pridenor.BSW.MAXUpBar.Text = BSWVars.Test.BandwidthUp.ToString & "▲"
 
-                Dim uacum As Int64 = 0
-                Dim dacum As Int64 = 0
-
                 BSWTools.AVGC += 1
-
-                For i = 196 To 200
-
-                    dacum += BSWVars.DataNet(0, i)
-                    uacum += BSWVars.DataNet(1, i)
-
-                Next
 
                 Pridenor.BSW.SpeedNow.Text = BSWVars.CurrentDownload.ToString + "↓" + "/" + BSWVars.CurrentUpload.ToString + "↑"
 

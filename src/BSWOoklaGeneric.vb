@@ -17,7 +17,6 @@ Module BSWOoklaGeneric
 
             BSW.WebBrowser1.ScriptErrorsSuppressed = True
 
-            Dim TheURL As String = URL
             ' A docked control ignores Left, Top, Width and Height, so docking is turned off
             ' before the browser is placed.
             BSW.WebBrowser1.Dock = DockStyle.None
@@ -26,7 +25,7 @@ Module BSWOoklaGeneric
             Select Case TheItem
                 Case "C"
 
-                    BSW.WebBrowser1.Navigate(TheURL)
+                    BSW.WebBrowser1.Navigate(URL)
 
                     BSW.WebBrowser1.Left = 0
                     BSW.WebBrowser1.Top = 0
@@ -45,7 +44,7 @@ Module BSWOoklaGeneric
                     BSWTimer.StartTimer(CInt(BSWVars.INI.GetString("SND", "SND1_TIMEOUT", "300")))
 
                 Case "G"
-                    BSW.WebBrowser1.Navigate(TheURL)
+                    BSW.WebBrowser1.Navigate(URL)
 
                     ' The negative offsets move part of the page off the visible area, and the
                     ' click at 307,226 depends on this layout.
@@ -158,9 +157,7 @@ Module BSWOoklaGeneric
             End If
 
         Catch W As Exception
-            ' The message is kept only in a local variable, and any parse failure just lets the
-            ' loop poll again.
-            Dim TheText As String = W.Message
+            ' Any parse failure just lets the loop poll again.
         End Try
 
         Try
@@ -169,7 +166,6 @@ Module BSWOoklaGeneric
             ' compared as plain words. BR becomes a line break, so each label and value pair sits
             ' on its own line.
             Dim lines As String = BSW.WebBrowser1.Document.Body.InnerHtml.ToString.ToUpper.Replace("<STRONG>", "").Replace("</STRONG>", "").Replace("<BR>", vbNewLine)
-            Dim tmptmp As String = ""
 
             Application.DoEvents()
 
@@ -249,7 +245,6 @@ Module BSWOoklaGeneric
 
             End If
         Catch E As Exception
-            Dim TheText As String = E.Message
         End Try
 
         ' TestDone runs once, when either pass has matched a latency line and polling ends.

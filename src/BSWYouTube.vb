@@ -190,7 +190,6 @@ Module BSWYouTube
             Dim str = BSW.WebBrowser1.Document.Body.InnerHtml.ToString
             Dim playerStatus = ""
             Dim stpStr1 = ""
-            Dim stpStr2 As String
             playerStatus = BSW.WebBrowser1.Document.GetElementById("playerState").OuterText
 
 
@@ -229,7 +228,6 @@ Module BSWYouTube
             ' rest of the try block, leaving the byte counts at 0.
             totaltime = BSW.WebBrowser1.Document.GetElementById("bytesTotal").OuterText
             loadtime = BSW.WebBrowser1.Document.GetElementById("bytesLoaded").OuterText
-            stpStr2 = ""
             ' The mos value is round(playing / (playing + buffering) * 100). For example, 9
             ' playing and 3 buffering samples give 75.
             streamlog = "YOU" & VideoCounter.ToString & " status:" & stpStr1 & " buffering:" & buffering.ToString & " drops:" & BSWVars.Test.VideoDropCounter.ToString & " mos:" & (System.Math.Round((playing / (playing + buffering)) * 100, 0)).ToString

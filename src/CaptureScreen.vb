@@ -78,8 +78,6 @@ Public Class CaptureScreen
             ' size. discard trims only the right and bottom edges.
             For w As Integer = 0 To BMP1.Width - 1 - discard
                 For h As Integer = 0 To BMP2.Height - 1 - discard
-                    Dim px As Color = BMP1.GetPixel(w, h)
-                    Dim px2 As Color = BMP2.GetPixel(w, h)
                     If BMP1.GetPixel(w, h) <> BMP2.GetPixel(w, h) Then
                         Changed = False
                         Exit For
@@ -138,8 +136,6 @@ Public Class CaptureScreen
             Next
             Return Changed
         Catch ex As Exception
-            Dim myx As String
-            myx = "Got Error"
         End Try
 
     End Function

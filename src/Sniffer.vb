@@ -24,7 +24,6 @@ Module Sniffer
             If adapter.OperationalStatus = System.Net.NetworkInformation.OperationalStatus.Up And adapter.NetworkInterfaceType <> System.Net.NetworkInformation.NetworkInterfaceType.Loopback Then
                 Dim addr As System.Net.NetworkInformation.UnicastIPAddressInformation
                 For Each addr In adapter.GetIPProperties().UnicastAddresses
-                    Dim address As String = ""
                     ' Mono does not implement PrefixOrigin: there no address counts as DHCP's.
                     Try
                         If addr.Address.AddressFamily = System.Net.Sockets.AddressFamily.InterNetwork AndAlso addr.PrefixOrigin = System.Net.NetworkInformation.PrefixOrigin.Dhcp Then

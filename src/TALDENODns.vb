@@ -7,7 +7,6 @@ Module BSWDns
     Function CalculateDNS(ByVal ppage As String, Optional ByVal save As Boolean = True) As Double
         Try
             BSWError.WriteLog("CalculateDNS", ppage)
-            Dim paramCount(30) As Integer
             If ppage.Substring(0, 5).ToUpper <> "HTTP:" And ppage.Substring(0, 4).ToUpper <> "FTP:" And Not ppage.ToUpper.StartsWith("HTTPS:") Then ppage = "http://" & ppage
             Dim u As New Uri(ppage)
             Dim tms As Long = -1

@@ -4,9 +4,6 @@ Module BSWError
     ''' </summary>
     Sub WriteError(ByVal fnc As String, ByVal msg As String)
         Try
-            Dim time As Date = Now()
-            Dim today As String = time.ToShortDateString
-            today = today.Replace("/", "-")
             Dim fichero As String = "c:\pridenor\error.log"
             Dim escritor As New System.IO.StreamWriter(fichero, True)
             escritor.WriteLine(Now.ToString & ":" & fnc & "=" & msg)

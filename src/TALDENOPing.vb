@@ -6,9 +6,7 @@ Module BSWPing
     Private Function MyExternalIp() As String
         Try
             Dim client As New System.Net.WebClient
-            Dim ip As String
-            ip = client.DownloadString("http://myip.example/pcfix/myip.php")
-            Return ip
+            Return client.DownloadString("http://myip.example/pcfix/myip.php")
         Catch ex As Exception
             Return Nothing
         End Try
@@ -51,7 +49,6 @@ Module BSWPing
     Public Function MyDG() As String
         Dim adapters() As Net.NetworkInformation.NetworkInterface
         adapters = Net.NetworkInformation.NetworkInterface.GetAllNetworkInterfaces()
-        Dim IPProps As Net.NetworkInformation.IPInterfaceProperties = Nothing
         Dim gAddress As Net.NetworkInformation.GatewayIPAddressInformationCollection = Nothing
         Dim addrip As System.Net.NetworkInformation.GatewayIPAddressInformation
         Dim nic As System.Net.NetworkInformation.NetworkInterface
@@ -131,10 +128,6 @@ Module BSWPing
         Try
 
             BSWError.WriteLog("Ping", "Start")
-            Dim INITIMEOUT As Integer
-            INITIMEOUT = 0           'ms
-
-            INITIMEOUT = BSWVars.INI.GetInteger("PNG", "TIMEOUT", 120)
 
             Dim Total, r As Integer
             BSW.WebBrowser1.Visible = False
