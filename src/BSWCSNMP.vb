@@ -102,7 +102,7 @@ Public Class BSWCSNMP
             sw.WriteLine(System.Net.Dns.GetHostName & ";" _
                         & Now.ToString & ";" _
                         & s & ";" _
-                        & CycleDateTime.ToShortTimeString.ToString & ";" _
+                        & CycleDateTime.ToShortTimeString & ";" _
                         & """" & CycleDateTime.DayOfWeek.ToString & """;" _
                         & CycleDateTime.ToShortDateString & ";" _
                         & CycleDateTime.DayOfYear.ToString & ";" _
@@ -156,7 +156,7 @@ Public Class BSWCSNMP
                         & ";" & VideoViews _
                         & ";" & TimeToLoadFirstPage.ToString
             output2 = output2 _
-                        & ";" & CycleDateTime.ToShortTimeString.ToString _
+                        & ";" & CycleDateTime.ToShortTimeString _
                         & ";""" & CycleDateTime.DayOfWeek.ToString & """" _
                         & ";" & CycleDateTime.ToShortDateString _
                         & ";" & CycleDateTime.DayOfYear.ToString _

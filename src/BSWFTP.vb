@@ -110,7 +110,7 @@ Module BSWFTP
                                             Exit Do
                                         End Try
 
-                                    Loop While ((CType(w.Elapsed.Seconds, Integer) <= 30) AndAlso c <> 0)
+                                    Loop While ((w.Elapsed.Seconds <= 30) AndAlso c <> 0)
 
                                     Try
                                         s.Close()

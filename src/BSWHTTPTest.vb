@@ -142,7 +142,7 @@ Module BSWHTTPTest
 
                     Catch ex As Exception
                     End Try
-                    BSW.AVGD.Text = Format(WebPageLoadTimer.Elapsed.TotalSeconds, "0.00").ToString() + " sec/" + Format(WebPageLoadTimerFirst.Elapsed.TotalSeconds, "0.00").ToString + " sec"
+                    BSW.AVGD.Text = Format(WebPageLoadTimer.Elapsed.TotalSeconds, "0.00") + " sec/" + Format(WebPageLoadTimerFirst.Elapsed.TotalSeconds, "0.00") + " sec"
                 Case "WAITFORLOAD2"
 
                     BSW.HTTPTimer.Interval = 500
@@ -159,7 +159,7 @@ Module BSWHTTPTest
                     If WebPageLoadTimer.Elapsed.TotalSeconds > 40 And Test.TryAgain = True Then
                         Test.Action = "TIMEOUT"
                     End If
-                    BSW.AVGD.Text = Format(WebPageLoadTimer.Elapsed.TotalSeconds, "0.00").ToString() + " sec/" + Format(WebPageLoadTimerFirst.Elapsed.TotalSeconds, "0.00").ToString + " sec"
+                    BSW.AVGD.Text = Format(WebPageLoadTimer.Elapsed.TotalSeconds, "0.00") + " sec/" + Format(WebPageLoadTimerFirst.Elapsed.TotalSeconds, "0.00") + " sec"
 
                 Case "TRYAGAIN"
                     Test.TryAgain = False

@@ -74,8 +74,8 @@ Module BSWNetworkGraph
 
                 Next
 
-                Dim dwBytesIn As Double = (dBytesReceived - CLng(BSWVars.BytesIn))
-                Dim dwBytesOut As Double = (dBytesSent - CLng(BSWVars.BytesOut))
+                Dim dwBytesIn As Double = (dBytesReceived - BSWVars.BytesIn)
+                Dim dwBytesOut As Double = (dBytesSent - BSWVars.BytesOut)
 
                 ' A smaller total than last time (a counter reset, or an interface leaving the
                 ' set) gives zero instead of a negative rate.

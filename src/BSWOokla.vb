@@ -120,7 +120,7 @@ Module BSWOokla
                             If post(I).ToUpper.Contains("GMT") Then
                                 ' The first piece containing GMT is taken as the timestamp of the
                                 ' newest entry.
-                                getLastPost = post(I + 0).Replace("td>", "").Trim
+                                getLastPost = post(I).Replace("td>", "").Trim
                                 IP = post(I + 2).Replace("td>", "").Trim
                                 DOWN = post(I + 4).Replace("td>", "").Trim.Split(" ")(0).Replace(".", ",")
                                 UP = post(I + 6).Replace("td>", "").Trim.Split(" ")(0).Replace(".", ",")
@@ -179,7 +179,7 @@ Module BSWOokla
                             ' culture, keeps the decimal part; this relies on a culture whose
                             ' decimal separator is a comma. Kbps is divided by 1024 into Mbps, so
                             ' "2048 Kbps" gives 2.
-                            DOWN = AARR(0).Trim.ToString.Replace(".", ",")
+                            DOWN = AARR(0).Trim.Replace(".", ",")
                             If AARR(1).ToUpper = "KBPS" Then
                                 DOWN = (CDbl(DOWN) / 1024).ToString.Replace(".", ",")
                             End If
@@ -192,7 +192,7 @@ Module BSWOokla
                             WriteLog("DOWNLOAD", DOWN & " " & AARR(1))
                         Case 9
                             Dim AARR As String() = VAL.Split(" ")
-                            UP = AARR(0).Trim.ToString.Replace(".", ",")
+                            UP = AARR(0).Trim.Replace(".", ",")
                             If AARR(1).ToUpper = "KBPS" Then
                                 UP = (CDbl(UP) / 1024).ToString.Replace(".", ",")
                             End If
@@ -205,7 +205,7 @@ Module BSWOokla
                             WriteLog("UPLOAD", UP & " " & AARR(1))
                         Case 12
                             Dim AARR As String() = VAL.Split(" ")
-                            PING = AARR(0).Trim.ToString.Replace(".", ",")
+                            PING = AARR(0).Trim.Replace(".", ",")
                             WriteLog("PING", PING & " " & AARR(1))
                             ProcessTest = True
                     End Select
@@ -225,7 +225,7 @@ Module BSWOokla
             Dim valor As String()
             ' Uppercased so the labels below match in any case; <BR> becomes a line break so each
             ' label starts a line.
-            Dim Contenido As String = BSW.WebBrowser1.Document.Body.InnerHtml.ToString.ToUpper.Replace("<STRONG>", "").Replace("</STRONG>", "").Replace("<BR>", vbCrLf)
+            Dim Contenido As String = BSW.WebBrowser1.Document.Body.InnerHtml.ToUpper.Replace("<STRONG>", "").Replace("</STRONG>", "").Replace("<BR>", vbCrLf)
             Application.DoEvents()
             If Contenido.ToUpper.Contains("DOWNLOAD") Or Contenido.ToUpper.Contains("VELOCIDAD DE DESCARGA") Then
                 lineasArray = Contenido.Split(vbCrLf)
@@ -236,7 +236,7 @@ Module BSWOokla
                     ' LATENCIA the number second, VELOCIDAD the number fourth and the unit fifth.
                     Select Case valor(0).Replace(":", "").Trim
                         Case "DOWNLOAD"
-                            DOWN = valor(2).Trim.ToString.Replace(".", ",")
+                            DOWN = valor(2).Trim.Replace(".", ",")
                             If valor(3).ToUpper = "KBPS" Then
                                 DOWN = (CDbl(DOWN) / 1024).ToString.Replace(".", ",")
                             End If
@@ -247,7 +247,7 @@ Module BSWOokla
                                 DOWN = (CDbl(DOWN) * 1024).ToString.Replace(".", ",")
                             End If
                         Case "UPLOAD"
-                            UP = valor(2).Trim.ToString.Replace(".", ",")
+                            UP = valor(2).Trim.Replace(".", ",")
                             If valor(3).ToUpper = "KBPS" Then
                                 UP = (CDbl(UP) / 1024).ToString.Replace(".", ",")
                             End If
@@ -259,11 +259,11 @@ Module BSWOokla
                             End If
                             ProcessTest = True
                         Case "LATENCY"
-                            PING = valor(1).Trim.ToString.Replace(".", ",")
+                            PING = valor(1).Trim.Replace(".", ",")
                             ProcessTest = True
                         Case "VELOCIDAD"
                             If valor(2).Replace(":", "").Trim.Contains("DESCARGA") Then
-                                DOWN = valor(3).Trim.ToString.Replace(".", ",")
+                                DOWN = valor(3).Trim.Replace(".", ",")
                                 If valor(4).ToUpper = "KBPS" Then
                                     DOWN = (CDbl(DOWN) / 1024).ToString.Replace(".", ",")
                                 End If
@@ -275,7 +275,7 @@ Module BSWOokla
                                 End If
                             End If
                             If valor(2).Replace(":", "").Trim.Contains("CARGA") Then
-                                UP = valor(3).Trim.ToString.Replace(".", ",")
+                                UP = valor(3).Trim.Replace(".", ",")
                                 If valor(4).ToUpper = "KBPS" Then
                                     UP = (CDbl(UP) / 1024).ToString.Replace(".", ",")
                                 End If
@@ -288,7 +288,7 @@ Module BSWOokla
                                 ProcessTest = True
                             End If
                         Case "LATENCIA"
-                            PING = valor(1).Trim.ToString.Replace(".", ",")
+                            PING = valor(1).Trim.Replace(".", ",")
                             ProcessTest = True
                     End Select
                 Next
@@ -312,7 +312,7 @@ Module BSWOokla
                             WriteLog("Ookla", val(0).Replace(":", "").Trim)
                             Select Case val(0).Replace(":", "").Trim
                                 Case "DOWNLOAD"
-                                    DOWN = val(2).Trim.ToString.Replace(".", ",")
+                                    DOWN = val(2).Trim.Replace(".", ",")
                                     If val(3).ToUpper = "KBPS" Then
                                         DOWN = (CDbl(DOWN) / 1024).ToString.Replace(".", ",")
                                     End If
@@ -323,7 +323,7 @@ Module BSWOokla
                                         DOWN = (CDbl(DOWN) * 1024).ToString.Replace(".", ",")
                                     End If
                                 Case "UPLOAD"
-                                    UP = val(2).Trim.ToString.Replace(".", ",")
+                                    UP = val(2).Trim.Replace(".", ",")
                                     If val(3).ToUpper = "KBPS" Then
                                         UP = (CDbl(UP) / 1024).ToString.Replace(".", ",")
                                     End If
@@ -335,11 +335,11 @@ Module BSWOokla
                                     End If
                                     ProcessTest = True
                                 Case "LATENCY"
-                                    PING = val(1).Trim.ToString.Replace(".", ",")
+                                    PING = val(1).Trim.Replace(".", ",")
                                     ProcessTest = True
                                 Case "VELOCIDAD"
                                     If val(2).Replace(":", "").Trim.Contains("DESCARGA") Then
-                                        DOWN = val(3).Trim.ToString.Replace(".", ",")
+                                        DOWN = val(3).Trim.Replace(".", ",")
                                         If val(4).ToUpper = "KBPS" Then
                                             DOWN = (CDbl(DOWN) / 1024).ToString.Replace(".", ",")
                                         End If
@@ -351,7 +351,7 @@ Module BSWOokla
                                         End If
                                     End If
                                     If val(2).Replace(":", "").Trim.Contains("CARGA") Then
-                                        UP = val(3).Trim.ToString.Replace(".", ",")
+                                        UP = val(3).Trim.Replace(".", ",")
                                         If val(4).ToUpper = "KBPS" Then
                                             UP = (CDbl(UP) / 1024).ToString.Replace(".", ",")
                                         End If
@@ -364,7 +364,7 @@ Module BSWOokla
                                         ProcessTest = True
                                     End If
                                 Case "LATENCIA"
-                                    PING = val(1).Trim.ToString.Replace(".", ",")
+                                    PING = val(1).Trim.Replace(".", ",")
                                     ProcessTest = True
                             End Select
                         Catch ex As Exception

@@ -130,7 +130,7 @@ Module BSWOoklaGeneric
                     Dim result() As String = st.Split(" ")
                     Select Case counter
                         Case 6
-                            BSWVars.Test.SpeedTestDown = result(0).Trim.ToString
+                            BSWVars.Test.SpeedTestDown = result(0).Trim
                             ' The number text is assigned first and then scaled by its unit, for
                             ' example 8 KBPS gives 8 * 1024 = 8192 and 3 MBPS gives 3 * 1048576 =
                             ' 3145728.
@@ -139,13 +139,13 @@ Module BSWOoklaGeneric
                             If result(1).ToUpper = "BPS" Then BSWVars.Test.SpeedTestDown *= 1
                             BSWError.WriteLog("DOWNLOAD", BSWVars.Test.SpeedTestDown.ToString & " " & result(1))
                         Case 9
-                            BSWVars.Test.SpeedtestUp = result(0).Trim.ToString
+                            BSWVars.Test.SpeedtestUp = result(0).Trim
                             If result(1).ToUpper = "KBPS" Then BSWVars.Test.SpeedtestUp *= 1024
                             If result(1).ToUpper = "MBPS" Then BSWVars.Test.SpeedtestUp *= 1024 * 1024
                             If result(1).ToUpper = "BPS" Then BSWVars.Test.SpeedtestUp *= 1
                             BSWError.WriteLog("UPLOAD", BSWVars.Test.SpeedtestUp.ToString & " " & result(1))
                         Case 12
-                            BSWVars.Test.SpeedTestPing = result(0).Trim.ToString
+                            BSWVars.Test.SpeedTestPing = result(0).Trim
                             BSWError.WriteLog("PING", BSWVars.Test.SpeedTestPing.ToString & " " & result(1))
                             ' Reaching the ping line is the only way this block ends polling.
                             StillProcessing = False
@@ -165,7 +165,7 @@ Module BSWOoklaGeneric
             ' The HTML is upper-cased and stripped of STRONG tags so labels and values can be
             ' compared as plain words. BR becomes a line break, so each label and value pair sits
             ' on its own line.
-            Dim lines As String = BSW.WebBrowser1.Document.Body.InnerHtml.ToString.ToUpper.Replace("<STRONG>", "").Replace("</STRONG>", "").Replace("<BR>", vbNewLine)
+            Dim lines As String = BSW.WebBrowser1.Document.Body.InnerHtml.ToUpper.Replace("<STRONG>", "").Replace("</STRONG>", "").Replace("<BR>", vbNewLine)
 
             Application.DoEvents()
 
@@ -186,37 +186,37 @@ Module BSWOoklaGeneric
                     Try
                         Select Case tmp
                             Case "DOWNLOAD"
-                                BSWVars.Test.SpeedTestDown = chop(2).Trim.ToString
+                                BSWVars.Test.SpeedTestDown = chop(2).Trim
                                 If chop(3).ToUpper = "KBPS" Then BSWVars.Test.SpeedTestDown *= 1024
                                 If chop(3).ToUpper = "MBPS" Then BSWVars.Test.SpeedTestDown *= 1024 * 1024
                                 If chop(3).ToUpper = "BPS" Then BSWVars.Test.SpeedTestDown *= 1
                                 BSWError.WriteLog(TheItem & ":" & chop(0).Replace(":", "").Trim, BSWVars.Test.SpeedTestDown.ToString)
                             Case "UPLOAD"
-                                BSWVars.Test.SpeedtestUp = chop(2).Trim.ToString
+                                BSWVars.Test.SpeedtestUp = chop(2).Trim
                                 If chop(3).ToUpper = "KBPS" Then BSWVars.Test.SpeedtestUp *= 1024
                                 If chop(3).ToUpper = "MBPS" Then BSWVars.Test.SpeedtestUp *= 1024 * 1024
                                 If chop(3).ToUpper = "BPS" Then BSWVars.Test.SpeedtestUp *= 1
                                 BSWError.WriteLog(TheItem & ":" & chop(0).Replace(":", "").Trim, BSWVars.Test.SpeedtestUp.ToString)
                             Case "LATENCY"
-                                BSWVars.Test.SpeedTestPing = chop(1).Trim.ToString
+                                BSWVars.Test.SpeedTestPing = chop(1).Trim
                                 BSWError.WriteLog(TheItem & ":" & chop(0).Replace(":", "").Trim, BSWVars.Test.SpeedTestPing.ToString)
                                 ' Ending the poll depends on a latency line being found in the page
                                 ' text.
                                 StillProcessing = False
                             Case "VELOCIDAD DE DESCARGA"
-                                BSWVars.Test.SpeedTestDown = chop(3).Trim.ToString
+                                BSWVars.Test.SpeedTestDown = chop(3).Trim
                                 If chop(4).ToUpper = "KBPS" Then BSWVars.Test.SpeedTestDown *= 1024
                                 If chop(4).ToUpper = "MBPS" Then BSWVars.Test.SpeedTestDown *= 1024 * 1024
                                 If chop(4).ToUpper = "BPS" Then BSWVars.Test.SpeedTestDown *= 1
                                 BSWError.WriteLog(TheItem & ":" & chop(0).Replace(":", "").Trim, BSWVars.Test.SpeedTestDown.ToString)
                             Case "VELOCIDAD DE CARGA"
-                                BSWVars.Test.SpeedtestUp = chop(3).Trim.ToString
+                                BSWVars.Test.SpeedtestUp = chop(3).Trim
                                 If chop(4).ToUpper = "KBPS" Then BSWVars.Test.SpeedtestUp *= 1024
                                 If chop(4).ToUpper = "MBPS" Then BSWVars.Test.SpeedtestUp *= 1024 * 1024
                                 If chop(4).ToUpper = "BPS" Then BSWVars.Test.SpeedtestUp *= 1
                                 BSWError.WriteLog(TheItem & ":" & chop(0).Replace(":", "").Trim, BSWVars.Test.SpeedtestUp.ToString)
                             Case "LATENCIA"
-                                BSWVars.Test.SpeedTestPing = chop(1).Trim.ToString
+                                BSWVars.Test.SpeedTestPing = chop(1).Trim
                                 BSWError.WriteLog(TheItem & ":" & chop(0).Replace(":", "").Trim, BSWVars.Test.SpeedTestPing.ToString)
                                 StillProcessing = False
                         End Select

@@ -24,7 +24,7 @@ Module BSWReverseTraceroute
             Dim ArrayData As String()
             Try
                 BSW.PingTestLabel.Text = "Reverse Traceroute." & _
-                "  Web: " & URL & " ;  MaxHops: " & MaxHops.ToString()
+                "  Web: " & URL & " ;  MaxHops: " & MaxHops
 
                 ' Lets the label repaint before the blocking download below.
                 Application.DoEvents()
@@ -125,7 +125,7 @@ Module BSWReverseTraceroute
                 URL = URL & "/" & MaxHops.Trim
             End If
 
-            BSWError.WriteLog("TracerRoute", "URL: " & URL.ToString())
+            BSWError.WriteLog("TracerRoute", "URL: " & URL)
 
         Catch ex As Exception
             BSWError.WriteLog("TracerRoute", "ERROR Parseo: " & ex.ToString)

@@ -257,12 +257,12 @@ Public Class BSWTracerout
                             For Each valor As String In pieces
                                 If Not valor.Equals(String.Empty) Then
                                     ' SI ES EL TIEMPO MAXIMO
-                                    If Pedazo.ToString.Equals("1") Then
+                                    If Pedazo = 1 Then
                                         Valores = valor
                                     End If
 
                                     ' SI ES EL HOP
-                                    If Pedazo.ToString.Equals("4") Then
+                                    If Pedazo = 4 Then
                                         ' SI CONTIENE UN PUNTO (IP) y ES IP 
                                         If (valor.Contains(".")) Then
                                             ' SI UN SALTO SE ENCUENTRA REPETIDO ES UN LOOP

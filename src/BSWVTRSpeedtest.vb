@@ -568,7 +568,7 @@ Module BSWVTRSpeedtest
             BSWVars.Test.Action = "DONE"
             ' Stopped here too, since DONE only runs on a later call.
             Sniffer.StopSniffer()
-            BSWError.WriteError("VTR", SpeedTest.StackTrace.ToString)
+            BSWError.WriteError("VTR", SpeedTest.StackTrace)
         End Try
     End Sub
 

@@ -72,10 +72,10 @@ Module BSWYouTube
             ' When the INI has no YOUn link, item n of BSWFillData supplies ID, QUALITY, HTML5 and
             ' PLAYTIME instead, with PLAYTIME defaulting to 30.
             If WebLink = "" Then
-                WebLink = BSWFillData.getItemString("YOU", CInt(VideoCounter.ToString()), "ID", "")
-                strQuality = BSWFillData.getItemString("YOU", CInt(VideoCounter.ToString()), "QUALITY", "default")
-                strHTML5 = BSWFillData.getItemString("YOU", CInt(VideoCounter.ToString()), "HTML5", "")
-                intTimeout = BSWFillData.getItemInteger("YOU", CInt(VideoCounter.ToString()), "PLAYTIME", 30)
+                WebLink = BSWFillData.getItemString("YOU", VideoCounter, "ID", "")
+                strQuality = BSWFillData.getItemString("YOU", VideoCounter, "QUALITY", "default")
+                strHTML5 = BSWFillData.getItemString("YOU", VideoCounter, "HTML5", "")
+                intTimeout = BSWFillData.getItemInteger("YOU", VideoCounter, "PLAYTIME", 30)
             End If
 
             ' Checked after reading, so YOU1 to YOU99 are tried. At 100 the run ends and the next

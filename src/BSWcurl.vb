@@ -365,7 +365,7 @@ Module BSWcurl
                         BSW.AVGD.Visible = False
                         BSW.MAXDownBar.Visible = True
                         BSW.MAXUpBar.Visible = True
-                        BSW.httpstatus.Text = URLThread.ToString
+                        BSW.httpstatus.Text = URLThread
                         BSW.PingTestLabel.Text = "Test BandWidthStress, Number Thread: " & NumThread.ToString
 
                         myWatch.Restart()
@@ -472,7 +472,7 @@ Module BSWcurl
         Dim p As Process = New Process
         ' The format starts with ';', so sp(0) is empty and the fields are read from the end. That
         ' picks the last eight fields if the output holds more than one block.
-        Dim CMD As String = " -m " & TimeDownload.ToString & " -w"";%{speed_download};%{time_total};%{size_download};%{time_namelookup};%{time_connect};%{time_pretransfer};%{time_starttransfer};%{url_effective}"" -s -o NUL """ + URLThread.ToString.Replace("""", "%22") + """"
+        Dim CMD As String = " -m " & TimeDownload.ToString & " -w"";%{speed_download};%{time_total};%{size_download};%{time_namelookup};%{time_connect};%{time_pretransfer};%{time_starttransfer};%{url_effective}"" -s -o NUL """ + URLThread.Replace("""", "%22") + """"
 
         Try
             p.StartInfo.FileName = "c:\pridenor\bin\curl.exe"
@@ -535,9 +535,9 @@ Module BSWcurl
             ' 1048576. Example: 7864320 B/s gives 60.
             AVGSpeed = Math.Round((AVGSpeed * 8) / 1048576, 2)
             ' Mean per thread. Rounding happens before the division by 1000.
-            AVGTime = Math.Round(AVGTime / Convert.ToDouble(NumThread), 2) / 1000
+            AVGTime = Math.Round(AVGTime / NumThread, 2) / 1000
             ' Mean size per thread in KiB. Example: 6291456 bytes over 6 threads gives 1024.
-            AVGSize = Math.Round(AVGSize / Convert.ToDouble(NumThread) / 1024, 2)
+            AVGSize = Math.Round(AVGSize / NumThread / 1024, 2)
 
             WriteLog("BandwidthStress:", "AVGSpeed:" & AVGSpeed.ToString & "; AVGTime:" & AVGTime.ToString & "; AVGSize:" & AVGSize.ToString & ";")
 
@@ -603,7 +603,7 @@ Module BSWcurl
             AVGTime += sp(sp.Length - 7)
             AVGSize += sp(sp.Length - 6)
         Catch ex As Exception
-            WriteLog("TDF", "Error Tamano Array: " & sp(0).ToString)
+            WriteLog("TDF", "Error Tamano Array: " & sp(0))
         End Try
 
     End Sub

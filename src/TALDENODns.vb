@@ -13,7 +13,7 @@ Module BSWDns
             Dim proc As New System.Diagnostics.Process()
             Try
                 proc.StartInfo.FileName = "c:\pridenor\bin\dig.exe"
-                proc.StartInfo.Arguments = u.Host.ToString
+                proc.StartInfo.Arguments = u.Host
                 proc.StartInfo.UseShellExecute = False
                 proc.StartInfo.RedirectStandardOutput = True
                 proc.StartInfo.WindowStyle = ProcessWindowStyle.Hidden

@@ -273,7 +273,7 @@ Module BSWPing
                     '========
 
                     If kk Then
-                        BSWError.WriteLog("Ping", PINGTO & ": min:" & MIN.ToString & ";max:" & MAX.ToString & ";avg:" & AVG.ToString & ";jit:" & JIT.ToString & ";rec:" & REC.ToString & ";snd:" & SND.ToString)
+                        BSWError.WriteLog("Ping", PINGTO & ": min:" & MIN & ";max:" & MAX & ";avg:" & AVG & ";jit:" & JIT & ";rec:" & REC & ";snd:" & SND)
                         BSW.httpstatus.Text = "min:" & MIN & " max:" & MAX & " avg:" & AVG & " j:" & JIT
                         Application.DoEvents()
                         ' The INI maps each metric and target to a server key. The -1 default

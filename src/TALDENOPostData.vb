@@ -54,7 +54,7 @@ Module BSWPostData
         ' Set only while U is 0, so later posts reuse these seconds since 1970 UTC.
         If BSWVars.U = 0 Then
             BSWVars.U = (DateAndTime.Now.ToUniversalTime - New DateTime(1970, 1, 1)).TotalSeconds
-            BSWVars.UTC = (DateTime.UtcNow.ToUniversalTime - New DateTime(1970, 1, 1)).TotalSeconds
+            BSWVars.UTC = (DateTime.UtcNow - New DateTime(1970, 1, 1)).TotalSeconds
         End If
 
         ' Create the post data for the request.
