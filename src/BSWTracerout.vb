@@ -509,16 +509,16 @@ Public Class BSWTracerout
     ''' </summary>
     Private Sub generateData()
         ' TRAER DATOS DEL LOG
-        BSWVars.RET = BSWVars.RET + BSWVars.INI.GetString("TCT", "TCT_" + prueba + "_RESULT_AVG", -1) + "=" + Me.AVG + vbCr + vbLf
-        BSWVars.RET = BSWVars.RET + BSWVars.INI.GetString("TCT", "TCT_" + prueba + "_RESULT_HOPS", -1) + "=" + Me.HOPS + vbCr + vbLf
-        BSWVars.RET = BSWVars.RET + BSWVars.INI.GetString("TCT", "TCT_" + prueba + "_RESULT_LOOPS", -1) + "=" + Me.LOOPS + vbCr + vbLf
-        BSWVars.RET = BSWVars.RET + BSWVars.INI.GetString("TCT", "TCT_" + prueba + "_RESULT_MAX", -1) + "=" + Me.MAX + vbCr + vbLf
-        BSWVars.RET = BSWVars.RET + BSWVars.INI.GetString("TCT", "TCT_" + prueba + "_RESULT_TMO", -1) + "=" + Me.TMO + vbCr + vbLf
-        BSWVars.RET = BSWVars.RET + BSWVars.INI.GetString("TCT", "TCT_" + prueba + "_RESULT_TOTAL", -1) + "=" + Me.TOTAL + vbCr + vbLf
-        BSWVars.RET = BSWVars.RET + BSWVars.INI.GetString("TCT", "TCT_" + prueba + "_RESULT_ROUTE", -1) + "=" + Me.ROUTE + vbCr + vbLf
-        BSWVars.RET = BSWVars.RET + BSWVars.INI.GetString("TCT", "TCT_" + prueba + "_RESULT_HOPX", -1) + "=" + Me.HOPX + vbCr + vbLf
-        BSWVars.RET = BSWVars.RET + BSWVars.INI.GetString("TCT", "TCT_" + prueba + "_RESULT_HOPOK", -1) + "=" + Me.HOPOK + vbCr + vbLf
-        BSWVars.RET = BSWVars.RET + BSWVars.INI.GetString("TCT", "TCT_" + prueba + "_RESULT_FIN", -1) + "=" + Me.FIN + vbCr + vbLf
+        BSWVars.RET = BSWVars.RET + BSWVars.INI.GetString("TCT", "TCT_" + prueba + "_RESULT_AVG", -1) + "=" + Me.AVG + vbCrLf
+        BSWVars.RET = BSWVars.RET + BSWVars.INI.GetString("TCT", "TCT_" + prueba + "_RESULT_HOPS", -1) + "=" + Me.HOPS + vbCrLf
+        BSWVars.RET = BSWVars.RET + BSWVars.INI.GetString("TCT", "TCT_" + prueba + "_RESULT_LOOPS", -1) + "=" + Me.LOOPS + vbCrLf
+        BSWVars.RET = BSWVars.RET + BSWVars.INI.GetString("TCT", "TCT_" + prueba + "_RESULT_MAX", -1) + "=" + Me.MAX + vbCrLf
+        BSWVars.RET = BSWVars.RET + BSWVars.INI.GetString("TCT", "TCT_" + prueba + "_RESULT_TMO", -1) + "=" + Me.TMO + vbCrLf
+        BSWVars.RET = BSWVars.RET + BSWVars.INI.GetString("TCT", "TCT_" + prueba + "_RESULT_TOTAL", -1) + "=" + Me.TOTAL + vbCrLf
+        BSWVars.RET = BSWVars.RET + BSWVars.INI.GetString("TCT", "TCT_" + prueba + "_RESULT_ROUTE", -1) + "=" + Me.ROUTE + vbCrLf
+        BSWVars.RET = BSWVars.RET + BSWVars.INI.GetString("TCT", "TCT_" + prueba + "_RESULT_HOPX", -1) + "=" + Me.HOPX + vbCrLf
+        BSWVars.RET = BSWVars.RET + BSWVars.INI.GetString("TCT", "TCT_" + prueba + "_RESULT_HOPOK", -1) + "=" + Me.HOPOK + vbCrLf
+        BSWVars.RET = BSWVars.RET + BSWVars.INI.GetString("TCT", "TCT_" + prueba + "_RESULT_FIN", -1) + "=" + Me.FIN + vbCrLf
     End Sub
     ''' <summary>
     ''' The timeout path sets TMO "0", then publishes and closes with OK just like a normal end.

@@ -32,7 +32,7 @@ Module BSWDns
                     ttpos = output.Substring(pos)
                     ' Keeps only the first line after the marker, e.g. "Query time: 23 msec"
                     ' becomes 23.
-                    tpos = ttpos.Split(Chr(13))
+                    tpos = ttpos.Split(vbCr)
                     Try
                         Dim txtms As String = tpos(0).Replace("Query time:", "").Replace("msec", "").Trim
                         ' A parse failure leaves tms at -1, which is then recorded as an outage.
