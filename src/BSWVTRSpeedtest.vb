@@ -15,12 +15,12 @@ Module BSWVTRSpeedtest
     ''' handled in those branches.
     ''' </summary>
     Public Sub SpeedTestVTR(ByVal WebBrowser1 As WebBrowser, ByVal SpeedType As String)
-        Dim captureup As CaptureScreen
-        Dim spupdetected As String
-        Dim file As String
-        Dim myStreamReader As System.IO.StreamWriter
-        Dim captured As CaptureScreen
+        Dim capturedown As CaptureScreen
         Dim speeddown As String
+        Dim file As String
+        Dim myStreamWriter As System.IO.StreamWriter
+        Dim captureup As CaptureScreen
+        Dim speedup As String
         Dim snmp As BSWCSNMP
         Try
             Select Case BSWVars.Test.Action
@@ -180,10 +180,10 @@ Module BSWVTRSpeedtest
                         BSWError.WriteLog("Speedtest", "Speedtest OCRDOWNLOAD")
                         ' Shorter poll interval for the wait until the test ends.
                         BSW.VTRSpeedtestTimer.Interval = 3000
-                        captureup = New CaptureScreen
+                        capturedown = New CaptureScreen
                         ' Starts as "0" so a reading with no matched digit converts to 0. The
                         ' leading zero does not change the number, e.g. "0452" is 452.
-                        spupdetected = "0"
+                        speeddown = "0"
                         ' Reads up to six digit cells 12 pixels apart, from x = 62 to x = 122 (86
                         ' + 12 * x), at y = 160.
                         For x As Integer = -2 To 3
@@ -191,53 +191,53 @@ Module BSWVTRSpeedtest
                             ' is appended and the rest are skipped. A cell with no match adds
                             ' nothing, so the digits on either side close up.
                             For i As Integer = 0 To 9
-                                captureup.BMP1 = Nothing
+                                capturedown.BMP1 = Nothing
                                 Select Case i
                                     Case 0
-                                        captureup.BMP1 = BSW.N0.Image.Clone
+                                        capturedown.BMP1 = BSW.N0.Image.Clone
                                     Case 1
-                                        captureup.BMP1 = BSW.N1.Image.Clone
+                                        capturedown.BMP1 = BSW.N1.Image.Clone
                                     Case 2
-                                        captureup.BMP1 = BSW.N2.Image.Clone
+                                        capturedown.BMP1 = BSW.N2.Image.Clone
                                     Case 3
-                                        captureup.BMP1 = BSW.N3.Image.Clone
+                                        capturedown.BMP1 = BSW.N3.Image.Clone
                                     Case 4
-                                        captureup.BMP1 = BSW.N4.Image.Clone
+                                        capturedown.BMP1 = BSW.N4.Image.Clone
                                     Case 5
-                                        captureup.BMP1 = BSW.N5.Image.Clone
+                                        capturedown.BMP1 = BSW.N5.Image.Clone
                                     Case 6
-                                        captureup.BMP1 = BSW.N6.Image.Clone
+                                        capturedown.BMP1 = BSW.N6.Image.Clone
                                     Case 7
-                                        captureup.BMP1 = BSW.N7.Image.Clone
+                                        capturedown.BMP1 = BSW.N7.Image.Clone
                                     Case 8
-                                        captureup.BMP1 = BSW.N8.Image.Clone
+                                        capturedown.BMP1 = BSW.N8.Image.Clone
                                     Case 9
-                                        captureup.BMP1 = BSW.N9.Image.Clone
+                                        capturedown.BMP1 = BSW.N9.Image.Clone
                                 End Select
-                                captureup.CaptureDestination(86 + (12 * x), 160, captureup.BMP1.Width, captureup.BMP1.Height)
-                                If captureup.Compare2(1) = True Then
-                                    spupdetected &= i.ToString
-                                    BSW.VIDEOPAUSE.Text = spupdetected & "/?"
+                                capturedown.CaptureDestination(86 + (12 * x), 160, capturedown.BMP1.Width, capturedown.BMP1.Height)
+                                If capturedown.Compare2(1) = True Then
+                                    speeddown &= i.ToString
+                                    BSW.VIDEOPAUSE.Text = speeddown & "/?"
                                     Exit For
                                 End If
                                 Application.DoEvents()
 
                             Next
                         Next
-                        captureup = Nothing
+                        capturedown = Nothing
                         BSWVars.Test.SpeedTestDown = 0
 
                         Try
-                            BSW.VIDEOPAUSE.Text = spupdetected & "/"
+                            BSW.VIDEOPAUSE.Text = speeddown & "/"
                             ' The string is converted to a number for this comparison. Readings of
                             ' 800000 or more are discarded and SpeedTestDown stays at the 0 set
                             ' above. A conversion failure lands in the Catch with the same result.
-                            If spupdetected < 800000 Then
-                                BSWVars.Test.SpeedTestDown = spupdetected
+                            If speeddown < 800000 Then
+                                BSWVars.Test.SpeedTestDown = speeddown
                             End If
                         Catch ex As Exception
-                            BSWError.WriteLog("SpeedtestVTRDown", ex.Message & ":" & spupdetected)
-                            spupdetected = "0"
+                            BSWError.WriteLog("SpeedtestVTRDown", ex.Message & ":" & speeddown)
+                            speeddown = "0"
                         End Try
 
 
@@ -292,57 +292,57 @@ Module BSWVTRSpeedtest
                         BSWError.WriteLog("Speedtest", "Speedtest FINISHED")
                         BSWTimer.StopTimer()
 
-                        captured = New CaptureScreen
-                        speeddown = "0"
+                        captureup = New CaptureScreen
+                        speedup = "0"
                         ' Eight digit cells for the upload figure, x = 455 to 539 (503 + 12 * x)
                         ' at y = 160, matched the same way as the download figure.
                         For x As Integer = -4 To 3
                             For i As Integer = 0 To 9
-                                captured.BMP1 = Nothing
+                                captureup.BMP1 = Nothing
                                 Select Case i
                                     Case 0
-                                        captured.BMP1 = BSW.N0.Image.Clone
+                                        captureup.BMP1 = BSW.N0.Image.Clone
                                     Case 1
-                                        captured.BMP1 = BSW.N1.Image.Clone
+                                        captureup.BMP1 = BSW.N1.Image.Clone
                                     Case 2
-                                        captured.BMP1 = BSW.N2.Image.Clone
+                                        captureup.BMP1 = BSW.N2.Image.Clone
                                     Case 3
-                                        captured.BMP1 = BSW.N3.Image.Clone
+                                        captureup.BMP1 = BSW.N3.Image.Clone
                                     Case 4
-                                        captured.BMP1 = BSW.N4.Image.Clone
+                                        captureup.BMP1 = BSW.N4.Image.Clone
                                     Case 5
-                                        captured.BMP1 = BSW.N5.Image.Clone
+                                        captureup.BMP1 = BSW.N5.Image.Clone
                                     Case 6
-                                        captured.BMP1 = BSW.N6.Image.Clone
+                                        captureup.BMP1 = BSW.N6.Image.Clone
                                     Case 7
-                                        captured.BMP1 = BSW.N7.Image.Clone
+                                        captureup.BMP1 = BSW.N7.Image.Clone
                                     Case 8
-                                        captured.BMP1 = BSW.N8.Image.Clone
+                                        captureup.BMP1 = BSW.N8.Image.Clone
                                     Case 9
-                                        captured.BMP1 = BSW.N9.Image.Clone
+                                        captureup.BMP1 = BSW.N9.Image.Clone
                                 End Select
-                                captured.CaptureDestination(503 + (12 * x), 160, captured.BMP1.Width, captured.BMP1.Height)
-                                If captured.Compare2(1) = True Then
-                                    speeddown &= i.ToString
+                                captureup.CaptureDestination(503 + (12 * x), 160, captureup.BMP1.Width, captureup.BMP1.Height)
+                                If captureup.Compare2(1) = True Then
+                                    speedup &= i.ToString
                                     Exit For
                                 End If
                                 Application.DoEvents()
                             Next
                         Next
-                        captured = Nothing
+                        captureup = Nothing
                         BSWVars.Test.SpeedtestUp = 0
 
                         Try
                             ' CInt throws on a non-numeric reading, and SpeedtestUp then stays 0.
                             ' The upload figure is appended to the label after the "down/" text
                             ' written earlier.
-                            BSW.VIDEOPAUSE.Text &= CInt(speeddown).ToString
-                            If speeddown < 800000 Then
-                                BSWVars.Test.SpeedtestUp = speeddown
+                            BSW.VIDEOPAUSE.Text &= CInt(speedup).ToString
+                            If speedup < 800000 Then
+                                BSWVars.Test.SpeedtestUp = speedup
                             End If
                         Catch ex As Exception
-                            BSWError.WriteLog("SpeedtestVTRUp", ex.Message & ":" & speeddown)
-                            speeddown = "0"
+                            BSWError.WriteLog("SpeedtestVTRUp", ex.Message & ":" & speedup)
+                            speedup = "0"
                         End Try
 
 
@@ -350,16 +350,16 @@ Module BSWVTRSpeedtest
                         ' folder. Any failure here skips SNMP and the queued metrics for this run,
                         ' but the state still becomes DONE.
                         file = "c:\pridenor\Log\" & System.Net.Dns.GetHostName & ".VTR.txt"
-                        myStreamReader = New System.IO.StreamWriter(file, True)
+                        myStreamWriter = New System.IO.StreamWriter(file, True)
                         Select Case SpeedType
                             Case "NAC"
                                 ' MAXDOWN and MAXUP in the file come from BandwidthDown and
                                 ' BandwidthUp, not from the figures read off the screen.
-                                myStreamReader.WriteLine(DateTime.Now.ToString & ";CYCLE=" & BSWVars.CycleDateTime.ToString & ";ID=" & BSWVars.CycleID.ToString & ";SITE=VTR-NAC;MAXDOWN=" & BSWVars.Test.BandwidthDown.ToString & ";MAXUP=" & BSWVars.Test.BandwidthUp.ToString)
+                                myStreamWriter.WriteLine(DateTime.Now.ToString & ";CYCLE=" & BSWVars.CycleDateTime.ToString & ";ID=" & BSWVars.CycleID.ToString & ";SITE=VTR-NAC;MAXDOWN=" & BSWVars.Test.BandwidthDown.ToString & ";MAXUP=" & BSWVars.Test.BandwidthUp.ToString)
                             Case "INT"
-                                myStreamReader.WriteLine(DateTime.Now.ToString & ";CYCLE=" & BSWVars.CycleDateTime.ToString & ";ID=" & BSWVars.CycleID.ToString & ";SITE=VTR-INT;MAXDOWN=" & BSWVars.Test.BandwidthDown.ToString & ";MAXUP=" & BSWVars.Test.BandwidthUp.ToString)
+                                myStreamWriter.WriteLine(DateTime.Now.ToString & ";CYCLE=" & BSWVars.CycleDateTime.ToString & ";ID=" & BSWVars.CycleID.ToString & ";SITE=VTR-INT;MAXDOWN=" & BSWVars.Test.BandwidthDown.ToString & ";MAXUP=" & BSWVars.Test.BandwidthUp.ToString)
                         End Select
-                        myStreamReader.Close()
+                        myStreamWriter.Close()
 
                         snmp = New BSWCSNMP
                         ' Both branches read the same INI key, so only the default URL differs by
@@ -459,15 +459,15 @@ Module BSWVTRSpeedtest
 
                         ' -1 marks that no result was read.
                         file = "c:\pridenor\Log\" & System.Net.Dns.GetHostName & ".VTR.txt"
-                        myStreamReader = New System.IO.StreamWriter(file, True)
+                        myStreamWriter = New System.IO.StreamWriter(file, True)
                         Select Case SpeedType
                             Case "NAC"
-                                myStreamReader.WriteLine(DateTime.Now.ToString & ";CYCLE=" & BSWVars.CycleDateTime.ToString & ";ID=" & BSWVars.CycleID.ToString & ";SITE=VTR-NAC;MAXDOWN=-1;MAXUP=-1")
+                                myStreamWriter.WriteLine(DateTime.Now.ToString & ";CYCLE=" & BSWVars.CycleDateTime.ToString & ";ID=" & BSWVars.CycleID.ToString & ";SITE=VTR-NAC;MAXDOWN=-1;MAXUP=-1")
                             Case "INT"
-                                myStreamReader.WriteLine(DateTime.Now.ToString & ";CYCLE=" & BSWVars.CycleDateTime.ToString & ";ID=" & BSWVars.CycleID.ToString & ";SITE=VTR-INT;MAXDOWN=-1;MAXUP=-1")
+                                myStreamWriter.WriteLine(DateTime.Now.ToString & ";CYCLE=" & BSWVars.CycleDateTime.ToString & ";ID=" & BSWVars.CycleID.ToString & ";SITE=VTR-INT;MAXDOWN=-1;MAXUP=-1")
                         End Select
 
-                        myStreamReader.Close()
+                        myStreamWriter.Close()
 
                         snmp = New BSWCSNMP
                         If BSWVars.Test.Test = "E" Or BSWVars.Test.Test = "F" Then
@@ -551,24 +551,24 @@ Module BSWVTRSpeedtest
                     BSWError.WriteLog("Speedtest", "Speedtest DONE")
             End Select
             BSW.ActionStatus.Text = BSWVars.Test.Action
-        Catch SpeedTest As Exception
+        Catch ex As Exception
             ' Any error outside the inner Try blocks ends the run. The counter for this SpeedType
             ' is reset, and DONE runs cleanup on the next call.
             BSWError.WriteLog("VTRSpeedTest", "Error")
             Select Case SpeedType
                 Case "NAC"
-                    BSWError.WriteError("VTRSpeedTest-NAC", SpeedTest.Message)
-                    BSWError.WriteLog("VTRSpeedTest-NAC", SpeedTest.Message)
+                    BSWError.WriteError("VTRSpeedTest-NAC", ex.Message)
+                    BSWError.WriteLog("VTRSpeedTest-NAC", ex.Message)
                     VTRNAC = 0
                 Case "INT"
-                    BSWError.WriteError("VTRSpeedTest-INT", SpeedTest.Message)
-                    BSWError.WriteLog("VTRSpeedTest-INT", SpeedTest.Message)
+                    BSWError.WriteError("VTRSpeedTest-INT", ex.Message)
+                    BSWError.WriteLog("VTRSpeedTest-INT", ex.Message)
                     VTRINT = 0
             End Select
             BSWVars.Test.Action = "DONE"
             ' Stopped here too, since DONE only runs on a later call.
             Sniffer.StopSniffer()
-            BSWError.WriteError("VTR", SpeedTest.StackTrace)
+            BSWError.WriteError("VTR", ex.StackTrace)
         End Try
     End Sub
 
