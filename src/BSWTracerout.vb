@@ -202,12 +202,12 @@ Public Class BSWTracerout
             Dim salida As StreamReader = proceso.StandardOutput
             ' ENCONTRAR EL PING
             Dim lineaPing As String = String.Empty
-            Dim PromedioMax As Integer = 0
-            Dim Efectivos As Integer = 0
-            Dim PromedioTotal As Integer = 0
-            Dim Valores As String = String.Empty
+            Dim TiempoMax As Integer = 0
+            Dim SaltosSinTiempo As Integer = 0
+            Dim TiempoTotal As Integer = 0
+            Dim TiempoTexto As String = String.Empty
             Dim Pass As Integer = 1
-            Dim Dejon As Integer = 0
+            Dim ContadorLoops As Integer = 0
             Dim ListaSaltos As New List(Of String)
 
             Dim leer As String = ""
@@ -258,7 +258,7 @@ Public Class BSWTracerout
                                 If Not valor.Equals(String.Empty) Then
                                     ' SI ES EL TIEMPO MAXIMO
                                     If Pedazo = 1 Then
-                                        Valores = valor
+                                        TiempoTexto = valor
                                     End If
 
                                     ' SI ES EL HOP
@@ -270,8 +270,8 @@ Public Class BSWTracerout
                                                 ' Each earlier match adds one, so an address seen a
                                                 ' third time adds 2 and brings the loop count to 3.
                                                 If t.Equals(valor) Then
-                                                    Dejon += 1
-                                                    Me.Invoke(DelegadoAgregarLoopsDel, Dejon.ToString)
+                                                    ContadorLoops += 1
+                                                    Me.Invoke(DelegadoAgregarLoopsDel, ContadorLoops.ToString)
                                                 End If
                                             Next
                                             ListaSaltos.Add(valor)
@@ -290,30 +290,30 @@ Public Class BSWTracerout
                             Next
 
                             ' A "*" time is left out of the total and the max and is counted in
-                            ' Efectivos, which takes it out of the AVG divisor.
-                            If Not Valores.Equals("*") Then
+                            ' SaltosSinTiempo, which takes it out of the AVG divisor.
+                            If Not TiempoTexto.Equals("*") Then
                                 Try
-                                    Dim tmoxb As Integer = 0
+                                    Dim Tiempo As Integer = 0
                                     Try
-                                        tmoxb = Integer.Parse(Valores)
+                                        Tiempo = Integer.Parse(TiempoTexto)
                                     Catch exxx As Exception
                                         ' A time that does not parse counts as 0 but stays in the
                                         ' AVG divisor.
-                                        tmoxb = 0
+                                        Tiempo = 0
                                     End Try
 
 
-                                    If PromedioMax < tmoxb Then
-                                        PromedioMax = tmoxb
-                                        Me.Invoke(DelegadoAgregarMaxDel, PromedioMax.ToString)
+                                    If TiempoMax < Tiempo Then
+                                        TiempoMax = Tiempo
+                                        Me.Invoke(DelegadoAgregarMaxDel, TiempoMax.ToString)
                                     End If
-                                    PromedioTotal += tmoxb
-                                    Me.Invoke(DelegadoAgregarTotalDel, PromedioTotal.ToString)
+                                    TiempoTotal += Tiempo
+                                    Me.Invoke(DelegadoAgregarTotalDel, TiempoTotal.ToString)
                                 Catch ex As Exception
 
                                 End Try
                             Else
-                                Efectivos = Efectivos + 1
+                                SaltosSinTiempo = SaltosSinTiempo + 1
                             End If
                         Catch ex As Exception
 
@@ -390,19 +390,19 @@ Public Class BSWTracerout
             Me.Invoke(agregarLineaDel, "HOPS:" + HOPS + vbLf)
 
             ' MOSTRAR TOTAL DE LOOPS
-            LOOPS = Dejon.ToString.Trim()
+            LOOPS = ContadorLoops.ToString.Trim()
             Me.Invoke(agregarLineaDel, "LOOPS:" + LOOPS + vbLf)
             Invoke(DelegadoAgregarLoopsDel, LOOPS)
             ' MOSTRAR EL MAXIMO
-            MAX = PromedioMax.ToString.Trim()
+            MAX = TiempoMax.ToString.Trim()
             Me.Invoke(agregarLineaDel, "MAX:" + MAX + vbLf)
 
             ' MOSTRAR EL TOTAL DE MlLISEGUNDOS
-            TOTAL = PromedioTotal.ToString.Trim()
+            TOTAL = TiempoTotal.ToString.Trim()
             Me.Invoke(agregarLineaDel, "TOTAL:" + TOTAL + vbLf)
             Invoke(DelegadoAgregarTotalDel, TOTAL)
             ' MOSTRAR EL PROMEDIO ARITMETICO
-            AVG = If(Pass - 1 - Efectivos > 0, Int(PromedioTotal / (Pass - 1 - Efectivos)), 0).ToString.Trim()
+            AVG = If(Pass - 1 - SaltosSinTiempo > 0, Int(TiempoTotal / (Pass - 1 - SaltosSinTiempo)), 0).ToString.Trim()
             ' AVG above is TOTAL divided by the hops that gave a time, truncated by Int, and 0
             ' when none did. For 5 hops with one "*" and a total of 41, the result is
             ' Int(41 / 4) = 10.
