@@ -72,27 +72,27 @@ Public Class CaptureScreen
 
         Try
 
-            Dim Changed As Boolean = True
+            Dim Unchanged As Boolean = True
 
             ' Width comes from BMP1 and height from BMP2, so both bitmaps must be at least that
             ' size. discard trims only the right and bottom edges.
             For w As Integer = 0 To BMP1.Width - 1 - discard
                 For h As Integer = 0 To BMP2.Height - 1 - discard
                     If BMP1.GetPixel(w, h) <> BMP2.GetPixel(w, h) Then
-                        Changed = False
+                        Unchanged = False
                         Exit For
                     End If
                 Next
-                If Not Changed Then Exit For
+                If Not Unchanged Then Exit For
             Next
-            Return Changed
+            Return Unchanged
         Catch ex As Exception
         End Try
 
     End Function
 
     Public Function Compare2(ByVal discard As Integer) As Boolean
-        Dim Changed As Boolean = True
+        Dim Unchanged As Boolean = True
         Try
             For w As Integer = 0 To BMP1.Width - 1 - discard
                 For h As Integer = 0 To BMP2.Height - 1 - discard
@@ -101,16 +101,16 @@ Public Class CaptureScreen
                     Dim dif As Double = CInt(px.R) - px2.R
                     ' Only the red channel is compared, and differences of 70 or less are ignored.
                     If px.R <> px2.R And Math.Abs(dif) > 70 Then
-                        Changed = False
+                        Unchanged = False
                         Exit For
                     End If
                 Next
-                If Not Changed Then Exit For
+                If Not Unchanged Then Exit For
             Next
         Catch ex As Exception
-            Changed = False
+            Unchanged = False
         End Try
-        Return Changed
+        Return Unchanged
     End Function
 
     Public Function CompareT(ByVal maxt As Integer) As Boolean
@@ -118,7 +118,7 @@ Public Class CaptureScreen
 
         Try
 
-            Dim Changed As Boolean = True
+            Dim Unchanged As Boolean = True
 
             ' Only the top-left square of maxt by maxt pixels is compared.
             For w As Integer = 0 To maxt - 1
@@ -128,13 +128,13 @@ Public Class CaptureScreen
 
                     Dim dif As Double = CInt(px.R) - px2.R
                     If px.R <> px2.R And Math.Abs(dif) > 70 Then
-                        Changed = False
+                        Unchanged = False
                         Exit For
                     End If
                 Next
-                If Not Changed Then Exit For
+                If Not Unchanged Then Exit For
             Next
-            Return Changed
+            Return Unchanged
         Catch ex As Exception
         End Try
 
@@ -154,7 +154,7 @@ Public Class CaptureScreen
         BSWScript.Sleep(1)
     End Sub
     Public Function CompareAB(ByVal DiscardFrom As Integer, ByVal DiscardTo As Integer) As Boolean
-        Dim Changed As Boolean = True
+        Dim Unchanged As Boolean = True
         Try
             For w As Integer = DiscardFrom To BMP1.Width - 1 - DiscardTo
                 For h As Integer = DiscardFrom To BMP2.Height - 1 - DiscardTo
@@ -164,16 +164,16 @@ Public Class CaptureScreen
                     ' 65536. A red change of 1 already exceeds 70.
                     Dim dif As Double = px.ToArgb - px2.ToArgb
                     If Math.Abs(dif) > 70 Then
-                        Changed = False
+                        Unchanged = False
                         Exit For
                     End If
                 Next
-                If Not Changed Then Exit For
+                If Not Unchanged Then Exit For
             Next
         Catch ex As Exception
-            Changed = False
+            Unchanged = False
         End Try
-        Return Changed
+        Return Unchanged
 
     End Function
 
@@ -181,7 +181,7 @@ Public Class CaptureScreen
     Public Function Compare3(ByVal discard As Integer) As Boolean
 
 
-        Dim Changed As Boolean = True
+        Dim Unchanged As Boolean = True
 
         Try
             ' discard trims all four edges here.
@@ -191,17 +191,17 @@ Public Class CaptureScreen
                     Dim px2 As Color = BMP2.GetPixel(w, h)
                     ' A pixel fails when any single channel differs by more than 120.
                     If (Math.Abs(CInt(px.R) - px2.R) > 120) Or (Math.Abs(CInt(px.G) - px2.G) > 120) Or (Math.Abs(CInt(px.B) - px2.B) > 120) Then
-                        Changed = False
+                        Unchanged = False
                         Exit For
                     End If
                 Next
-                If Not Changed Then Exit For
+                If Not Unchanged Then Exit For
             Next
         Catch ex As Exception
-            Changed = False
+            Unchanged = False
         End Try
 
-        Return Changed
+        Return Unchanged
 
     End Function
 
