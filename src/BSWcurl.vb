@@ -9,7 +9,7 @@ Module BSWcurl
     ''' Captured when the module is first initialized. Worker threads send ProcesamientoSincronizado
     ''' to this context, so the shared sums are updated one call at a time.
     ''' </summary>
-    Private T3syncContext As System.Threading.SynchronizationContext = System.Threading.SynchronizationContext.Current
+    Private SyncContext As System.Threading.SynchronizationContext = System.Threading.SynchronizationContext.Current
     Private NameArchive As String = ""
     Private URLThread As String = ""
     Private NumThread As Integer = 0
@@ -333,18 +333,18 @@ Module BSWcurl
         Dim myWatch As Stopwatch = New Stopwatch
         Dim Count As Integer
         Count = Convert.ToInt32(INI.GetString("TDF", "COUNT", "0"))
-        Dim CMD As String = ""
+        Dim URL As String = ""
 
         Try
             While (Count >= Pivote And Contador < 100)
                 Contador = Contador + 1
-                CMD = INI.GetString("TDF", "URL" & Contador.ToString, "")
-                If CMD = "" Then
-                    CMD = getItemString("TDF", Contador.ToString, "URL", "")
+                URL = INI.GetString("TDF", "URL" & Contador.ToString, "")
+                If URL = "" Then
+                    URL = getItemString("TDF", Contador.ToString, "URL", "")
                 End If
 
 
-                If CMD <> "" Then
+                If URL <> "" Then
 
                     ' Runs once when the first attempt yields speed and time. After a zero result
                     ' SigueTDF is False, and attempts repeat until one yields both or NroTDF
@@ -358,7 +358,7 @@ Module BSWcurl
 
                         GetParameterTDF()
                         ' The workers fetch the URL found above, the INI key before the item list.
-                        URLThread = CMD
+                        URLThread = URL
 
                         BSW.PingTestLabel.Visible = True
                         BSW.VIDEOPAUSE.Visible = False
@@ -512,7 +512,7 @@ Module BSWcurl
 
             ' Send blocks this worker until the sums have been updated on the captured context.
             ' Each worker hands its own split output, so workers that end together do not mix.
-            T3syncContext.Send(New System.Threading.SendOrPostCallback(AddressOf ProcesamientoSincronizado), RES.Split(";"))
+            SyncContext.Send(New System.Threading.SendOrPostCallback(AddressOf ProcesamientoSincronizado), RES.Split(";"))
 
         Catch ex As Exception
 
