@@ -46,9 +46,9 @@ Module BSWNetworkGraph
             ' has a measured interval to divide by.
             If SW.IsRunning Then
 
-                Dim ip = NetworkInterface.GetAllNetworkInterfaces
+                Dim interfaces = NetworkInterface.GetAllNetworkInterfaces
                 Dim d = Now
-                Dim e = SW.Elapsed.TotalSeconds
+                Dim seconds = SW.Elapsed.TotalSeconds
 
                 ' Restarting right after reading Elapsed makes the next interval begin here, so
                 ' the time spent drawing and reporting is counted in the next sample.
@@ -60,7 +60,7 @@ Module BSWNetworkGraph
                 Dim dBytesReceived As Double
                 Dim dBytesSent As Double
 
-                For Each netInt In ip
+                For Each netInt In interfaces
 
                     ' Sums the cumulative counters of Ethernet, Gigabit and Wi-Fi interfaces that
                     ' are up and have a unicast address. Throughput comes from the change since
@@ -84,8 +84,8 @@ Module BSWNetworkGraph
 
                 ' Converts to kbit/s: 1,280,000 bytes over 10 s gives 1,280,000 × 8 / 1024 / 10 =
                 ' 1000.
-                BSWVars.CurrentDownload = (dwBytesIn * 8 / 1024) / e
-                BSWVars.CurrentUpload = (dwBytesOut * 8 / 1024) / e
+                BSWVars.CurrentDownload = (dwBytesIn * 8 / 1024) / seconds
+                BSWVars.CurrentUpload = (dwBytesOut * 8 / 1024) / seconds
 
 
                 Dim i As Integer
@@ -189,7 +189,7 @@ Module BSWNetworkGraph
 
                 End Try
 
-                ip = Nothing
+                interfaces = Nothing
                 pointListUP = Nothing
                 pointListDW = Nothing
 

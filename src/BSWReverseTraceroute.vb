@@ -101,7 +101,7 @@ Module BSWReverseTraceroute
     End Sub
 
     Private Function getData() As String
-        Dim SSWebClient As System.Net.WebClient = New MyWebClient(10000)
+        Dim client As System.Net.WebClient = New MyWebClient(10000)
         Dim defaultPage As String = ""
 
         Try
@@ -132,9 +132,9 @@ Module BSWReverseTraceroute
         End Try
 
         Try
-            Return SSWebClient.DownloadString(URL)
+            Return client.DownloadString(URL)
         Finally
-            SSWebClient.Dispose()
+            client.Dispose()
         End Try
 
     End Function

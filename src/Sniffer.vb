@@ -9,7 +9,7 @@ Module Sniffer
     Public rst As UInt64 = 0
     Public rstack As UInt64 = 0
 
-    Private s As New BSWSniffer.Activate
+    Private capture As New BSWSniffer.Activate
 
     ''' <summary>
     ''' Returns the last DHCP-assigned IPv4 address among adapters that are up and not loopback, or
@@ -40,8 +40,8 @@ Module Sniffer
     End Function
 
     Public Sub Register()
-        AddHandler s.TCPEvent, AddressOf TCP
-        AddHandler s.UDPEvent, AddressOf UDP
+        AddHandler capture.TCPEvent, AddressOf TCP
+        AddHandler capture.UDPEvent, AddressOf UDP
     End Sub
 
     ''' <summary>
@@ -50,15 +50,15 @@ Module Sniffer
     ''' </summary>
     Public Sub StartSniffer()
         Try
-            s.Stop()
+            capture.Stop()
         Catch ex As Exception
         End Try
         Try
-            s.Start(GetIP())
+            capture.Start(GetIP())
         Catch ex As Exception
             BSWError.WriteError("Sniffer Start", ex.Message)
             Try
-                s.Start(GetIP())
+                capture.Start(GetIP())
             Catch ex2 As Exception
                 BSWError.WriteError("Sniffer Start", ex2.Message)
             End Try
@@ -77,14 +77,14 @@ Module Sniffer
 
     Public Sub ResetSniffer()
         Try
-            s.Stop()
+            capture.Stop()
         Catch ex As Exception
         End Try
         Try
-            s.Start(GetIP())
+            capture.Start(GetIP())
         Catch ex As Exception
             Try
-                s.Start(GetIP())
+                capture.Start(GetIP())
             Catch ex2 As Exception
                 BSWError.WriteError("Sniffer Reset", ex2.Message)
             End Try
@@ -105,7 +105,7 @@ Module Sniffer
 
     Public Sub StopSniffer()
         Try
-            s.Stop()
+            capture.Stop()
         Catch ex As Exception
             BSWError.WriteError("Sniffer Stop", ex.Message)
         End Try

@@ -237,7 +237,7 @@ Module BSWPing
                 If Not ret Is Nothing Then
                     Dim s(), t() As String
                     Dim r2 As String
-                    Dim kk As Boolean = False
+                    Dim summaryFound As Boolean = False
                     For Each r2 In ret
                         'REC | "Reply[4]: bytes=32 time=1ms TTL=53, jitter=0"
                         If r2.Contains("Reply[") Then
@@ -267,12 +267,12 @@ Module BSWPing
                             AVG = NoDot(s(10))
                             ' Only a parsed summary line counts as success; without one the target
                             ' is reported as a timeout.
-                            kk = True
+                            summaryFound = True
                         End If
                     Next
                     '========
 
-                    If kk Then
+                    If summaryFound Then
                         BSWError.WriteLog("Ping", PINGTO & ": min:" & MIN & ";max:" & MAX & ";avg:" & AVG & ";jit:" & JIT & ";rec:" & REC & ";snd:" & SND)
                         BSW.httpstatus.Text = "min:" & MIN & " max:" & MAX & " avg:" & AVG & " j:" & JIT
                         Application.DoEvents()
