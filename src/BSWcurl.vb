@@ -340,7 +340,7 @@ Module BSWcurl
                 Contador = Contador + 1
                 URL = INI.GetString("TDF", "URL" & Contador.ToString, "")
                 If URL = "" Then
-                    URL = getItemString("TDF", Contador.ToString, "URL", "")
+                    URL = getItemString("TDF", Contador, "URL", "")
                 End If
 
 
@@ -454,11 +454,11 @@ Module BSWcurl
     ''' </summary>
     Private Sub GetParameterTDF()
 
-        URLThread = getItemString("TDF", Contador.ToString, "URL", "http://downloads.example/install/")
-        NumThread = Convert.ToInt32(getItemString("TDF", Contador.ToString, "NUMTHREAD", "6"))
-        Retry = Convert.ToInt32(getItemString("TDF", Contador.ToString, "RETRY", "5"))
-        TimeoutTDF = Convert.ToInt32(getItemString("TDF", Contador.ToString, "TIMEOUT", "120"))
-        TimeDownload = Convert.ToInt32(getItemString("TDF", Contador.ToString, "TIMEDOWNLOAD", "20"))
+        URLThread = getItemString("TDF", Contador, "URL", "http://downloads.example/install/")
+        NumThread = Convert.ToInt32(getItemString("TDF", Contador, "NUMTHREAD", "6"))
+        Retry = Convert.ToInt32(getItemString("TDF", Contador, "RETRY", "5"))
+        TimeoutTDF = Convert.ToInt32(getItemString("TDF", Contador, "TIMEOUT", "120"))
+        TimeDownload = Convert.ToInt32(getItemString("TDF", Contador, "TIMEDOWNLOAD", "20"))
 
     End Sub
 
