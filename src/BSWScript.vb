@@ -131,8 +131,8 @@ Module BSWScript
 
     Public Function RunScript(ByVal scr As String) As Boolean
         If scr = "" Then Return True
-        Dim str() As String
-        Dim str2() As String
+        Dim commands() As String
+        Dim words() As String
         Dim sline, st1 As String
         Dim fsuccess As Boolean = True
         Dim j As Integer
@@ -148,130 +148,130 @@ Module BSWScript
         Loop
 
         Try
-            str = scr.Split(";")
-            For Each sline In str 'lines
+            commands = scr.Split(";")
+            For Each sline In commands 'lines
                 st1 = sline.Replace(vbCr, "").Replace(vbLf, "")
-                str2 = st1.Split(" ")
+                words = st1.Split(" ")
                 '* COMMANDS *
-                BSW.DSLEEP.Text = str2(0).Trim
+                BSW.DSLEEP.Text = words(0).Trim
 
-                Select Case str2(0).Trim.ToLower
+                Select Case words(0).Trim.ToLower
 
                     Case "tab"          '* key 					 tabs, time*
-                        TAB(str2(1).Trim)
+                        TAB(words(1).Trim)
 
                     Case "write"        '* key 					 sendkeys, time*
-                        Tecla(str2(2).Trim, str2(1).Trim)
+                        Tecla(words(2).Trim, words(1).Trim)
 
                     Case "sleep"        '* key                      time 
-                        Sleep(str2(1).Trim)
+                        Sleep(words(1).Trim)
 
                     Case "navigate"     '* key 				     time, url*
-                        BSW.WebBrowser1.Navigate(str2(2).Trim) : Sleep(str2(1).Trim)
+                        BSW.WebBrowser1.Navigate(words(2).Trim) : Sleep(words(1).Trim)
 
                     Case "shell"
 
                         Dim s As String = ""
-                        For j = 1 To str2.Length - 1
-                            s += str2(j).Trim & " "
+                        For j = 1 To words.Length - 1
+                            s += words(j).Trim & " "
                         Next
                         Shell(path & s, AppWinStyle.Hide)
 
                     Case "waitfor"      '* key                time, string expected 
-                        fsuccess = fsuccess And WaitForString(BSW.WebBrowser1, str2(2).Trim, str2(1).Trim)
+                        fsuccess = fsuccess And WaitForString(BSW.WebBrowser1, words(2).Trim, words(1).Trim)
                     Case "moveweb"      '* key                time, x, y      Display location
-                        MoveWEB(BSW.WebBrowser1, str2(2).Trim, str2(3).Trim) : Sleep(str2(1).Trim)
+                        MoveWEB(BSW.WebBrowser1, words(2).Trim, words(3).Trim) : Sleep(words(1).Trim)
                     Case "webhide"
-                        If str2.Length > 2 Then
-                            If str2(2).ToLower = "dock" Then
+                        If words.Length > 2 Then
+                            If words(2).ToLower = "dock" Then
 
                                 BSW.WebBrowser1.Dock = DockStyle.Fill
                             Else
                                 BSW.WebBrowser1.Dock = DockStyle.None
-                                BSW.WebBrowser1.Left = str2(2).Trim
-                                BSW.WebBrowser1.Top = str2(3).Trim
+                                BSW.WebBrowser1.Left = words(2).Trim
+                                BSW.WebBrowser1.Top = words(3).Trim
                                 Try
-                                    BSW.WebBrowser1.Width = str2(4).Trim
-                                    BSW.WebBrowser1.Height = str2(5).Trim
+                                    BSW.WebBrowser1.Width = words(4).Trim
+                                    BSW.WebBrowser1.Height = words(5).Trim
                                 Catch ex As Exception
                                 End Try
                             End If
                         End If
-                        BSW.WebBrowser1.Visible = False : Sleep(str2(1).Trim)
+                        BSW.WebBrowser1.Visible = False : Sleep(words(1).Trim)
                     Case "webshow"
 
-                        If str2.Length > 2 Then
-                            If str2(2).ToLower = "dock" Then
+                        If words.Length > 2 Then
+                            If words(2).ToLower = "dock" Then
                                 BSW.WebBrowser1.Dock = DockStyle.Fill
                             Else
                                 BSW.WebBrowser1.Dock = DockStyle.None
-                                BSW.WebBrowser1.Left = str2(2).Trim
-                                BSW.WebBrowser1.Top = str2(3).Trim
+                                BSW.WebBrowser1.Left = words(2).Trim
+                                BSW.WebBrowser1.Top = words(3).Trim
                                 Try
-                                    BSW.WebBrowser1.Width = str2(4).Trim
-                                    BSW.WebBrowser1.Height = str2(5).Trim
+                                    BSW.WebBrowser1.Width = words(4).Trim
+                                    BSW.WebBrowser1.Height = words(5).Trim
                                 Catch ex As Exception
                                 End Try
                             End If
                         End If
-                        BSW.WebBrowser1.Visible = True : Sleep(str2(1).Trim)
+                        BSW.WebBrowser1.Visible = True : Sleep(words(1).Trim)
 
                     Case "click"        '* key                time, x, y        Click Mouse in position x,y    
 
-                        If str2.Length > 2 Then
-                            MoveMouse(str2(2).Trim, str2(3).Trim)
+                        If words.Length > 2 Then
+                            MoveMouse(words(2).Trim, words(3).Trim)
                             Application.DoEvents()
-                            SetCursor(str2(2).Trim, str2(3).Trim)
+                            SetCursor(words(2).Trim, words(3).Trim)
                             Application.DoEvents()
                         End If
                         LeftClick()
                         Application.DoEvents()
-                        Sleep(str2(1).Trim)
+                        Sleep(words(1).Trim)
 
                     Case "movemouse"    '* key                time, x, y        Move Mouse location x,y    
                         Application.DoEvents()
-                        MoveMouse(str2(2).Trim, str2(3).Trim)
+                        MoveMouse(words(2).Trim, words(3).Trim)
                         Application.DoEvents()
-                        SetCursor(str2(2).Trim, str2(3).Trim)
+                        SetCursor(words(2).Trim, words(3).Trim)
                         Application.DoEvents()
-                        Sleep(str2(1).Trim)
+                        Sleep(words(1).Trim)
 
                     Case "analyse"      '* key                time,x,y,w,h    Capture a rectangle starting at x,y with size w,h                  
-                        REDBOXL = str2(2).Trim
-                        REDBOXT = str2(3).Trim
+                        REDBOXL = words(2).Trim
+                        REDBOXT = words(3).Trim
                         Try
-                            REDBOXW = str2(4).Trim
-                            REDBOXH = str2(5).Trim
+                            REDBOXW = words(4).Trim
+                            REDBOXH = words(5).Trim
                         Catch ex As Exception
                         End Try
 
                         ShowRedBox(REDBOXL, REDBOXT, REDBOXW, REDBOXH)
-                        Sleep(str2(1).Trim)
+                        Sleep(words(1).Trim)
 
                     Case "wait"         '* key                number SEC        WAIT
-                        Sleep(str2(1).Trim)
+                        Sleep(words(1).Trim)
 
                     Case "text"         '* key                time, Insert text and tabulate
-                        Dim stx As String = JoinString(str2, 2)
+                        Dim stx As String = JoinString(words, 2)
                         Clipboard.SetText(stx)
 
                         SendKeys.Send("^v")
-                        Sleep(str2(1).Trim)
+                        Sleep(words(1).Trim)
 
                     Case "teclear"      '* key                time, key, text   Write key by key the text with an interval 
-                        Dim stx As String = JoinString(str2, 3)
-                        Dim tint As Integer = str2(2).Trim
+                        Dim stx As String = JoinString(words, 3)
+                        Dim tint As Integer = words(2).Trim
 
                         ' Characters that SendKeys reads as codes are sent in braces, as themselves.
                         For j = 0 To stx.Length - 1
                             SendKeys.Send(If("+^%~{}()[]".Contains(stx(j)), "{" & stx(j) & "}", stx(j)))
                             Sleep(tint)
                         Next
-                        Sleep(str2(1).Trim)
+                        Sleep(words(1).Trim)
 
 
                     Case "movescrollbar" '* key                movescrollbar X,Y  
-                        MoveScrollbar(CInt(str2(1).Trim), CInt(str2(2).Trim))
+                        MoveScrollbar(CInt(words(1).Trim), CInt(words(2).Trim))
 
                     Case Else
                         '* Nothing
@@ -290,22 +290,22 @@ Module BSWScript
 
     Public Function JoinString(ByVal arreglo() As String, ByVal PosInitial As Integer) As String
 
-        Dim Frst As Boolean = False
+        Dim inQuotes As Boolean = False
         Dim stx As String = ""
         For k As Integer = PosInitial To arreglo.Length - 1
             Dim s As String = arreglo(k)
             For i As Integer = 0 To s.Length - 1
-                If s(i) = "'" And Not Frst Then
-                    Frst = True
-                ElseIf s(i) <> "'" And Frst Then
+                If s(i) = "'" And Not inQuotes Then
+                    inQuotes = True
+                ElseIf s(i) <> "'" And inQuotes Then
                     stx &= s(i)
-                ElseIf s(i) = "'" And Frst Then
-                    Frst = False
+                ElseIf s(i) = "'" And inQuotes Then
+                    inQuotes = False
                     Return stx
                 End If
 
             Next
-            If Frst Then stx &= " "
+            If inQuotes Then stx &= " "
         Next
 
         Return ""
