@@ -158,7 +158,6 @@ Module BSWNetworkGraph
                     curveUP.Line.IsSmooth = True
                     curveDW.Line.IsSmooth = True
                     curveDW.Line.IsAntiAlias = False
-                    curveDW.Line.IsSmooth = True
 
                     BSWVars.Test.InitBandwidth()
 
@@ -170,8 +169,8 @@ Module BSWNetworkGraph
 
                 Else
 
-                    Pridenor.BSW.Znet.GraphPane.CurveList.Item(0).Points = pointListUP 'Update DownloadBytesINGraph
-                    Pridenor.BSW.Znet.GraphPane.CurveList.Item(1).Points = pointListDW 'Update DownloadBytesOUTGraph
+                    Pridenor.BSW.Znet.GraphPane.CurveList.Item(0).Points = pointListUP 'Update the Up curve
+                    Pridenor.BSW.Znet.GraphPane.CurveList.Item(1).Points = pointListDW 'Update the Down curve
 
                 End If
 
