@@ -26,12 +26,12 @@ Module BSWYouTube
 
     Function isWin64()
 
-        Dim OSmajorV As String
+        Dim platform As String
         Dim resp = Nothing
 
         ' A 64-bit system, or any platform name other than "Win32NT", makes this return True.
-        OSmajorV = My.Computer.Info.OSPlatform.ToString
-        If OSmajorV = "Win32NT" And Not Environment.Is64BitOperatingSystem Then
+        platform = My.Computer.Info.OSPlatform
+        If platform = "Win32NT" And Not Environment.Is64BitOperatingSystem Then
             resp = False
         Else
             resp = True
@@ -189,7 +189,7 @@ Module BSWYouTube
 
             Dim str = BSW.WebBrowser1.Document.Body.InnerHtml.ToString
             Dim playerStatus = ""
-            Dim stpStr1 = ""
+            Dim stateText = ""
             playerStatus = BSW.WebBrowser1.Document.GetElementById("playerState").OuterText
 
 
@@ -197,24 +197,24 @@ Module BSWYouTube
             ' the text is overwritten, but it still counts as a drop.
             Select Case playerStatus
                 Case "-1"
-                    stpStr1 = "unstarted"
+                    stateText = "unstarted"
                     loading = loading + 1
                 Case "0"
-                    stpStr1 = "ended"
+                    stateText = "ended"
                 Case "1"
-                    stpStr1 = "playing"
+                    stateText = "playing"
                     playing = playing + 1
                 Case "2"
-                    stpStr1 = "paused"
+                    stateText = "paused"
                 Case "3"
-                    stpStr1 = "buffering"
-                    stpStr1 = "paused"
+                    stateText = "buffering"
+                    stateText = "paused"
                     BSWVars.Test.VideoDropCounter = BSWVars.Test.VideoDropCounter + 1
                     buffering = buffering + 1
                 Case "5"
-                    stpStr1 = "video cued"
+                    stateText = "video cued"
                 Case Else
-                    stpStr1 = "unstarted"
+                    stateText = "unstarted"
             End Select
 
             Dim timeStr = BSW.WebBrowser1.Document.GetElementById("videoCurrentTime").OuterText
@@ -230,7 +230,7 @@ Module BSWYouTube
             loadtime = BSW.WebBrowser1.Document.GetElementById("bytesLoaded").OuterText
             ' The mos value is round(playing / (playing + buffering) * 100). For example, 9
             ' playing and 3 buffering samples give 75.
-            streamlog = "YOU" & VideoCounter.ToString & " status:" & stpStr1 & " buffering:" & buffering.ToString & " drops:" & BSWVars.Test.VideoDropCounter.ToString & " mos:" & (System.Math.Round((playing / (playing + buffering)) * 100, 0)).ToString
+            streamlog = "YOU" & VideoCounter.ToString & " status:" & stateText & " buffering:" & buffering.ToString & " drops:" & BSWVars.Test.VideoDropCounter.ToString & " mos:" & (System.Math.Round((playing / (playing + buffering)) * 100, 0)).ToString
             ' A total below 1000 bytes never counts as done. This stops 0 = 0 before loading
             ' starts from finishing the video.
             If (totaltime >= 1000) And (loadtime = totaltime) Then
