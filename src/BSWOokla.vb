@@ -167,49 +167,49 @@ Module BSWOokla
             If ELEMENT.InnerText.ToUpper.Contains("KBPS") Then
                 ' Split receives only the first character of vbCrLf, so lines break at CR and each
                 ' later line keeps a leading LF; Trim on the number removes it.
-                Dim VALUE As String() = ELEMENT.InnerText.Split(vbCrLf)
-                Dim ATX As Integer = 0
-                For Each VAL As String In VALUE
+                Dim lines As String() = ELEMENT.InnerText.Split(vbCrLf)
+                Dim lineIndex As Integer = 0
+                For Each line As String In lines
                     ' Lines are taken by position: 6 is download, 9 upload and 12 latency, each as
                     ' "value unit". Only the latency line sets the result.
-                    Select Case ATX
+                    Select Case lineIndex
                         Case 6
-                            Dim AARR As String() = VAL.Split(" ")
+                            Dim words As String() = line.Split(" ")
                             ' The dot becomes a comma so CDbl, which parses with the current
                             ' culture, keeps the decimal part; this relies on a culture whose
                             ' decimal separator is a comma. Kbps is divided by 1024 into Mbps, so
                             ' "2048 Kbps" gives 2.
-                            DOWN = AARR(0).Trim.Replace(".", ",")
-                            If AARR(1).ToUpper = "KBPS" Then
+                            DOWN = words(0).Trim.Replace(".", ",")
+                            If words(1).ToUpper = "KBPS" Then
                                 DOWN = (CDbl(DOWN) / 1024).ToString.Replace(".", ",")
                             End If
-                            If AARR(1).ToUpper = "MBPS" Then
+                            If words(1).ToUpper = "MBPS" Then
                                 DOWN = CDbl(DOWN).ToString.Replace(".", ",")
                             End If
-                            If AARR(1).ToUpper = "BPS" Then
+                            If words(1).ToUpper = "BPS" Then
                                 DOWN = (CDbl(DOWN) * 1024).ToString.Replace(".", ",")
                             End If
-                            WriteLog("DOWNLOAD", DOWN & " " & AARR(1))
+                            WriteLog("DOWNLOAD", DOWN & " " & words(1))
                         Case 9
-                            Dim AARR As String() = VAL.Split(" ")
-                            UP = AARR(0).Trim.Replace(".", ",")
-                            If AARR(1).ToUpper = "KBPS" Then
+                            Dim words As String() = line.Split(" ")
+                            UP = words(0).Trim.Replace(".", ",")
+                            If words(1).ToUpper = "KBPS" Then
                                 UP = (CDbl(UP) / 1024).ToString.Replace(".", ",")
                             End If
-                            If AARR(1).ToUpper = "MBPS" Then
+                            If words(1).ToUpper = "MBPS" Then
                                 UP = CDbl(UP).ToString.Replace(".", ",")
                             End If
-                            If AARR(1).ToUpper = "BPS" Then
+                            If words(1).ToUpper = "BPS" Then
                                 UP = (CDbl(UP) * 1024).ToString.Replace(".", ",")
                             End If
-                            WriteLog("UPLOAD", UP & " " & AARR(1))
+                            WriteLog("UPLOAD", UP & " " & words(1))
                         Case 12
-                            Dim AARR As String() = VAL.Split(" ")
-                            PING = AARR(0).Trim.Replace(".", ",")
-                            WriteLog("PING", PING & " " & AARR(1))
+                            Dim words As String() = line.Split(" ")
+                            PING = words(0).Trim.Replace(".", ",")
+                            WriteLog("PING", PING & " " & words(1))
                             ProcessTest = True
                     End Select
-                    ATX += 1
+                    lineIndex += 1
 
                 Next
 
