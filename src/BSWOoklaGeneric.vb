@@ -165,59 +165,59 @@ Module BSWOoklaGeneric
             ' The HTML is upper-cased and stripped of STRONG tags so labels and values can be
             ' compared as plain words. BR becomes a line break, so each label and value pair sits
             ' on its own line.
-            Dim lines As String = BSW.WebBrowser1.Document.Body.InnerHtml.ToUpper.Replace("<STRONG>", "").Replace("</STRONG>", "").Replace("<BR>", vbNewLine)
+            Dim html As String = BSW.WebBrowser1.Document.Body.InnerHtml.ToUpper.Replace("<STRONG>", "").Replace("</STRONG>", "").Replace("<BR>", vbNewLine)
 
             Application.DoEvents()
 
             ' This header check gates the whole parse and the display update. Without it, a page
             ' still in progress would be reported as finished.
-            If lines.ToUpper.Contains("DOWNLOAD") Or lines.ToUpper.Contains("VELOCIDAD DE DESCARGA") Then
-                Dim divide() As String = lines.Split(vbNewLine)
-                For Each div In divide
-                    Dim chop() As String = div.Split(" ")
+            If html.ToUpper.Contains("DOWNLOAD") Or html.ToUpper.Contains("VELOCIDAD DE DESCARGA") Then
+                Dim htmlLines() As String = html.Split(vbNewLine)
+                For Each line In htmlLines
+                    Dim words() As String = line.Split(" ")
                     ' The label is the first space-separated word with its colon removed, or the
                     ' first three for the Spanish VELOCIDAD labels. The value is expected in the
                     ' third word and the unit in the fourth (the fourth and fifth after a Spanish
                     ' label), while latency has its value in the second word.
-                    Dim tmp As String = chop(0).Replace(":", "").Trim
-                    If tmp = "VELOCIDAD" And chop.Length > 2 Then tmp = String.Join(" ", chop, 0, 3).Replace(":", "").Trim
+                    Dim label As String = words(0).Replace(":", "").Trim
+                    If label = "VELOCIDAD" And words.Length > 2 Then label = String.Join(" ", words, 0, 3).Replace(":", "").Trim
 
                     ' A label line cut short of its value is passed over; the other lines are read.
                     Try
-                        Select Case tmp
+                        Select Case label
                             Case "DOWNLOAD"
-                                BSWVars.Test.SpeedTestDown = chop(2).Trim
-                                If chop(3).ToUpper = "KBPS" Then BSWVars.Test.SpeedTestDown *= 1024
-                                If chop(3).ToUpper = "MBPS" Then BSWVars.Test.SpeedTestDown *= 1024 * 1024
-                                If chop(3).ToUpper = "BPS" Then BSWVars.Test.SpeedTestDown *= 1
-                                BSWError.WriteLog(TheItem & ":" & chop(0).Replace(":", "").Trim, BSWVars.Test.SpeedTestDown.ToString)
+                                BSWVars.Test.SpeedTestDown = words(2).Trim
+                                If words(3).ToUpper = "KBPS" Then BSWVars.Test.SpeedTestDown *= 1024
+                                If words(3).ToUpper = "MBPS" Then BSWVars.Test.SpeedTestDown *= 1024 * 1024
+                                If words(3).ToUpper = "BPS" Then BSWVars.Test.SpeedTestDown *= 1
+                                BSWError.WriteLog(TheItem & ":" & words(0).Replace(":", "").Trim, BSWVars.Test.SpeedTestDown.ToString)
                             Case "UPLOAD"
-                                BSWVars.Test.SpeedtestUp = chop(2).Trim
-                                If chop(3).ToUpper = "KBPS" Then BSWVars.Test.SpeedtestUp *= 1024
-                                If chop(3).ToUpper = "MBPS" Then BSWVars.Test.SpeedtestUp *= 1024 * 1024
-                                If chop(3).ToUpper = "BPS" Then BSWVars.Test.SpeedtestUp *= 1
-                                BSWError.WriteLog(TheItem & ":" & chop(0).Replace(":", "").Trim, BSWVars.Test.SpeedtestUp.ToString)
+                                BSWVars.Test.SpeedtestUp = words(2).Trim
+                                If words(3).ToUpper = "KBPS" Then BSWVars.Test.SpeedtestUp *= 1024
+                                If words(3).ToUpper = "MBPS" Then BSWVars.Test.SpeedtestUp *= 1024 * 1024
+                                If words(3).ToUpper = "BPS" Then BSWVars.Test.SpeedtestUp *= 1
+                                BSWError.WriteLog(TheItem & ":" & words(0).Replace(":", "").Trim, BSWVars.Test.SpeedtestUp.ToString)
                             Case "LATENCY"
-                                BSWVars.Test.SpeedTestPing = chop(1).Trim
-                                BSWError.WriteLog(TheItem & ":" & chop(0).Replace(":", "").Trim, BSWVars.Test.SpeedTestPing.ToString)
+                                BSWVars.Test.SpeedTestPing = words(1).Trim
+                                BSWError.WriteLog(TheItem & ":" & words(0).Replace(":", "").Trim, BSWVars.Test.SpeedTestPing.ToString)
                                 ' Ending the poll depends on a latency line being found in the page
                                 ' text.
                                 StillProcessing = False
                             Case "VELOCIDAD DE DESCARGA"
-                                BSWVars.Test.SpeedTestDown = chop(3).Trim
-                                If chop(4).ToUpper = "KBPS" Then BSWVars.Test.SpeedTestDown *= 1024
-                                If chop(4).ToUpper = "MBPS" Then BSWVars.Test.SpeedTestDown *= 1024 * 1024
-                                If chop(4).ToUpper = "BPS" Then BSWVars.Test.SpeedTestDown *= 1
-                                BSWError.WriteLog(TheItem & ":" & chop(0).Replace(":", "").Trim, BSWVars.Test.SpeedTestDown.ToString)
+                                BSWVars.Test.SpeedTestDown = words(3).Trim
+                                If words(4).ToUpper = "KBPS" Then BSWVars.Test.SpeedTestDown *= 1024
+                                If words(4).ToUpper = "MBPS" Then BSWVars.Test.SpeedTestDown *= 1024 * 1024
+                                If words(4).ToUpper = "BPS" Then BSWVars.Test.SpeedTestDown *= 1
+                                BSWError.WriteLog(TheItem & ":" & words(0).Replace(":", "").Trim, BSWVars.Test.SpeedTestDown.ToString)
                             Case "VELOCIDAD DE CARGA"
-                                BSWVars.Test.SpeedtestUp = chop(3).Trim
-                                If chop(4).ToUpper = "KBPS" Then BSWVars.Test.SpeedtestUp *= 1024
-                                If chop(4).ToUpper = "MBPS" Then BSWVars.Test.SpeedtestUp *= 1024 * 1024
-                                If chop(4).ToUpper = "BPS" Then BSWVars.Test.SpeedtestUp *= 1
-                                BSWError.WriteLog(TheItem & ":" & chop(0).Replace(":", "").Trim, BSWVars.Test.SpeedtestUp.ToString)
+                                BSWVars.Test.SpeedtestUp = words(3).Trim
+                                If words(4).ToUpper = "KBPS" Then BSWVars.Test.SpeedtestUp *= 1024
+                                If words(4).ToUpper = "MBPS" Then BSWVars.Test.SpeedtestUp *= 1024 * 1024
+                                If words(4).ToUpper = "BPS" Then BSWVars.Test.SpeedtestUp *= 1
+                                BSWError.WriteLog(TheItem & ":" & words(0).Replace(":", "").Trim, BSWVars.Test.SpeedtestUp.ToString)
                             Case "LATENCIA"
-                                BSWVars.Test.SpeedTestPing = chop(1).Trim
-                                BSWError.WriteLog(TheItem & ":" & chop(0).Replace(":", "").Trim, BSWVars.Test.SpeedTestPing.ToString)
+                                BSWVars.Test.SpeedTestPing = words(1).Trim
+                                BSWError.WriteLog(TheItem & ":" & words(0).Replace(":", "").Trim, BSWVars.Test.SpeedTestPing.ToString)
                                 StillProcessing = False
                         End Select
                     Catch ex As IndexOutOfRangeException
