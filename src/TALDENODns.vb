@@ -26,15 +26,15 @@ Module BSWDns
                 Dim output As String = proc.StandardOutput.ReadToEnd()
                 proc.WaitForExit()
                 Dim pos As Integer = output.IndexOf("Query time:")
-                Dim ttpos As String
-                Dim tpos As String()
+                Dim fromQueryTime As String
+                Dim queryLines As String()
                 If pos > 0 Then
-                    ttpos = output.Substring(pos)
+                    fromQueryTime = output.Substring(pos)
                     ' Keeps only the first line after the marker, e.g. "Query time: 23 msec"
                     ' becomes 23.
-                    tpos = ttpos.Split(vbCr)
+                    queryLines = fromQueryTime.Split(vbCr)
                     Try
-                        Dim txtms As String = tpos(0).Replace("Query time:", "").Replace("msec", "").Trim
+                        Dim txtms As String = queryLines(0).Replace("Query time:", "").Replace("msec", "").Trim
                         ' A parse failure leaves tms at -1, which is then recorded as an outage.
                         tms = CLng(txtms)
                     Catch ex As Exception

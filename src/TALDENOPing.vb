@@ -230,18 +230,18 @@ Module BSWPing
                 BSWVars.Test.DNS = CInt(BSWDns.CalculateDNS(PINGTO, False))
                 '==============================================================
 
-                Dim ret() As String
+                Dim lines() As String
                 ' Double quotes are stripped from the target before it is wrapped in quotes, so it
                 ' stays one argument.
-                ret = RunIt("c:\pridenor\\bin\fping.exe", """" & PINGTO.Replace("""", "") & """ -t 10 -n " & CNT.ToString & " -i -j -w 1000")
-                If Not ret Is Nothing Then
+                lines = RunIt("c:\pridenor\\bin\fping.exe", """" & PINGTO.Replace("""", "") & """ -t 10 -n " & CNT.ToString & " -i -j -w 1000")
+                If Not lines Is Nothing Then
                     Dim s(), t() As String
-                    Dim r2 As String
+                    Dim line As String
                     Dim summaryFound As Boolean = False
-                    For Each r2 In ret
+                    For Each line In lines
                         'REC | "Reply[4]: bytes=32 time=1ms TTL=53, jitter=0"
-                        If r2.Contains("Reply[") Then
-                            t = r2.Split(" ")
+                        If line.Contains("Reply[") Then
+                            t = line.Split(" ")
                             ' Substring(7) drops the seven characters of "jitter=" from the eighth
                             ' token. Each reply line overwrites JIT, so the last reply's jitter is
                             ' kept. A line with fewer tokens throws, and the outer Catch then ends
@@ -250,18 +250,18 @@ Module BSWPing
                         End If
 
                         'SEND | "Packets: Sent = 10, Received = 10, Lost = 0 (0% loss),"
-                        If r2.Contains("Packets:") Then
+                        If line.Contains("Packets:") Then
                             ' Fields are taken by position. With the sample line, tokens 3, 6 and
                             ' 9 are "10,", "10," and "0", which NoDot turns into 10, 10 and 0.
-                            s = r2.Split(" ")
+                            s = line.Split(" ")
                             SND = NoDot(s(3))
                             REC = NoDot(s(6))
                             LOS = NoDot(s(9))
                         End If
 
                         ' | "Approximate round trip times in milli-seconds:" - "min=6ms, max=8ms, avg=6ms"
-                        If r2.Contains("Minimum") Then
-                            s = r2.Split(" ")
+                        If line.Contains("Minimum") Then
+                            s = line.Split(" ")
                             MIN = NoDot(s(2))
                             MAX = NoDot(s(6))
                             AVG = NoDot(s(10))
